@@ -1,0 +1,6 @@
+Partial Class frmLowStock
+
+    Private _grid As DataGridView
+    Private _lblVal As Label
+
+End Class

@@ -1,0 +1,5 @@
+Partial Class frmSuppliers
+    Inherits ThemedForm
+
+    Private _grid As DataGridView
+End Class
