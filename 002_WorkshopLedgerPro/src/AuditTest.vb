@@ -44,7 +44,7 @@ Public NotInheritable Class AuditTest
         Dim security As New SecurityService(provider)
         ' Creating the user must not write a Login event; the success count below expects exactly
         ' 1.
-        security.CreateUser("auditee", "Good-Pass-1", "Audit Ee", "Cashier")
+        security.CreateUser("auditee", "Good-Pass-1", "Audit Ee", "Cashier", False)
 
         security.VerifyLogin("auditee", "Good-Pass-1")
         Check(repo.CountByEventType("Login.Success") = 1, "a successful login writes Login.Success")

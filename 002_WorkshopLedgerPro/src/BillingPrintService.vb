@@ -183,11 +183,11 @@ Public Class BillingPrintService
         ' This is the same model the PDF receipt uses, so the paper slip and the PDF show the
         ' same figures.
         Dim model As ReceiptPrintModel = BuildReceiptModel(paymentId, widthMm)
-        Dim data As Byte() = ThermalReceiptPrinter.BuildText(model)
+        Dim data As String = ThermalReceiptPrinter.BuildText(model)
         Dim result As ThermalReceiptPrinter.DispatchResult = ThermalReceiptPrinter.Dispatch(data, printerName, widthMm)
-        ' Only a Sent status is audited. Any other status goes back to the caller with no
+        ' Only a Printed status is audited. Any other status goes back to the caller with no
         ' audit row.
-        If result.Status = ThermalReceiptPrinter.PrintDispatchStatus.Sent Then
+        If result.Status = ThermalReceiptPrinter.DispatchStatus.Printed Then
             _audit.Write("Update", If(actorName, "system"), actorUserId, "Receipt", paymentId,
                          "Receipt printed (thermal, " & widthMm & " mm) for payment #" & paymentId, Nothing, Nothing)
         End If

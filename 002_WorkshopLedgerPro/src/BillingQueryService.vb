@@ -20,7 +20,7 @@ Public Class BillingQueryService
         ' can only narrow the set of customers who already owe money.
         Dim all As List(Of DebtorRow) = Debtors()
         Select Case SearchService.Classify(term)
-            Case SearchKind.None
+            Case SearchKind.Empty
                 Return all
             Case SearchKind.Phone
                 ' Both the term and the stored numbers are cut to digits. For example, "082 555"

@@ -17,7 +17,7 @@ Public NotInheritable Class CsvExportTest
     ''' </summary>
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         Call New MigrationRunner(provider).Run()
-        Dim actor As Long = New SecurityService(provider).CreateUser("csvactor", "Pass-1234", "Csv Actor", "Owner").UserId
+        Dim actor As Long = New SecurityService(provider).CreateUser("csvactor", "Pass-1234", "Csv Actor", "Owner", False).UserId
         Dim csv As New CsvExportService(provider)
 
         ' ---- exact content assertions ----

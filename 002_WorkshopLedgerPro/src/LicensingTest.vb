@@ -193,16 +193,16 @@ Public NotInheritable Class LicensingTest
                 ' from the same reference.
                 Dim nowUtc = DateTime.UtcNow
 
-                ' (a) Expiry: an expired DEMO licence is Blocked, but backup stays
+                ' (a) Expiry: an expired DEMO licence is Expired, but backup stays
                 ' available — the never-hostage promise.
                 Dim expiredDemo = SignedWrapper(rsaKey,
                     BuildPayload("WORKSHOPLEDGER_PRO", "DEMO", nowUtc.AddDays(-1).ToString("o"), "ACTIVE",
                                  True, "PROFESSIONAL"))
                 ' expires_at is nowUtc minus one day in round-trip "o" format. The licence is
-                ' therefore already past expiry at the clock passed in, and both the Blocked
+                ' therefore already past expiry at the clock passed in, and both the Expired
                 ' outcome and BackupAllowed must hold.
                 Dim expired = manager.Initialize(expiredDemo, False, 1, nowUtc, tempInstall)
-                Check(expired.Outcome = LicenseOutcome.Blocked AndAlso expired.BackupAllowed,
+                Check(expired.Outcome = LicenseOutcome.Expired AndAlso expired.BackupAllowed,
                       "expiry: expired demo is blocked; backup/export stays available (never-hostage)")
 
                 ' (b) Initialize Ok: the perpetual pro package.
@@ -217,7 +217,7 @@ Public NotInheritable Class LicensingTest
                 ' This reuses tempInstall, which the step above has just opened at nowUtc. The
                 ' clock here is 48 hours earlier than that run, and the check expects this gap
                 ' to exceed the tolerance. The order of (b) then (c) matters.
-                Check(rolledBack.Outcome = LicenseOutcome.ClockTamperSuspected,
+                Check(rolledBack.Outcome = LicenseOutcome.ClockRollback,
                       "clock rollback beyond tolerance is blocked")
 
                 ' ── (4,6) Deployment gate (§32.3 / INV-06): a SQLite-only licence on
@@ -228,7 +228,7 @@ Public NotInheritable Class LicensingTest
                 ' leaves allow_sqlite true. With the flag True on a fresh folder, the
                 ' deployment rule is the only thing that can refuse.
                 Dim deniedSqlServer = manager.Initialize(sqliteOnly, True, 1, nowUtc, TempDir())
-                Check(deniedSqlServer.Outcome = LicenseOutcome.DeploymentNotAllowed,
+                Check(deniedSqlServer.Outcome = LicenseOutcome.DeploymentBlocked,
                       "deployment gate: SQL Server on a SQLite-only licence is blocked (§32.2)")
                 ' A fresh folder keeps state left by the earlier cases out of the version
                 ' check.
@@ -285,16 +285,16 @@ Public NotInheritable Class LicensingTest
 
             ' ── (8) Limit helpers: ceilings were already reached; 0 = unlimited.
             Dim capped = New FeatureGate(ContextWith({}, maxUsers:=2, maxTechs:=3))
-            ' currentCount equals the cap (2 of 2), and the check expects refusal. A count at
+            ' currentNamedUsers equals the cap (2 of 2), and the check expects refusal. A count at
             ' the limit already counts as full.
-            Check(Not capped.CanCreateNamedUser(currentCount:=2),
+            Check(Not capped.CanCreateNamedUser(currentNamedUsers:=2),
                   "limits: a 3rd named user is refused at the cap of 2")
             ' The same rule applies to technicians: 3 existing at a cap of 3 is refused.
-            Check(Not capped.CanCreateTechnician(currentCount:=3),
+            Check(Not capped.CanCreateTechnician(currentTechnicians:=3),
                   "limits: a 4th technician is refused at the cap of 3")
             ' A cap of 0 with 999 existing users still allows creation, so zero is treated as
             ' no limit and not as a ceiling of zero.
-            Check(New FeatureGate(ContextWith({}, maxUsers:=0, maxTechs:=0)).CanCreateNamedUser(currentCount:=999),
+            Check(New FeatureGate(ContextWith({}, maxUsers:=0, maxTechs:=0)).CanCreateNamedUser(currentNamedUsers:=999),
                   "limits: 0 means unlimited (Enterprise/Fleet/INTERNAL)")
 
             ' ── §66.4 (a): USER-LIMIT ENFORCEMENT — the engine is not advisory. A

@@ -29,7 +29,7 @@ Public NotInheritable Class MigrationToolTest
             ' The source is migrated, given an Owner user and loaded with the demo scenario, so
             ' every table has rows to copy.
             Call New MigrationRunner(sqlite).Run()
-            Dim actor As Long = New SecurityService(sqlite).CreateUser("migactor", "Pass-1234", "Mig Actor", "Owner").UserId
+            Dim actor As Long = New SecurityService(sqlite).CreateUser("migactor", "Pass-1234", "Mig Actor", "Owner", False).UserId
             Call New SampleDataService(sqlite).Load(actor, "Setup")
 
             ' Copies from the SQLite source into the provider's database and returns totals plus

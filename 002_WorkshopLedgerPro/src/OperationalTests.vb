@@ -28,7 +28,7 @@ Public NotInheritable Class StockRaceTest
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         ' Migrations run first so that every table the services below touch exists on this
         ' provider.
-        Call New Migration.MigrationRunner(provider, Nothing).Run()
+        Call New MigrationRunner(provider, Nothing).Run()
 
         ' 1) One actor for the audit trail.
         Dim security As New SecurityService(provider)
@@ -150,7 +150,7 @@ Public NotInheritable Class WorkstationTest
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         ' Migrations must run before the registration service or the licence repository touch
         ' their tables.
-        Call New Migration.MigrationRunner(provider, Nothing).Run()
+        Call New MigrationRunner(provider, Nothing).Run()
 
         ' 1) Register + enforce the cap (max = 3).
         Dim ws As New WorkstationRegistrationService(provider)

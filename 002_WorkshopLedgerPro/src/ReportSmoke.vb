@@ -44,7 +44,7 @@ Public NotInheritable Class ReportSmoke
             ' The provider points at the fresh path, and the migration run below builds the
             ' schema there.
             Dim provider As New SQLiteProvider(dbPath)
-            Call New Migration.MigrationRunner(provider, Nothing).Run()
+            Call New MigrationRunner(provider, Nothing).Run()
 
             Dim actorId As Long = New SecurityService(provider).CreateUser(
                 "rptsmoke", "Pass-1234", "Report Smoke", "Owner", False).UserId

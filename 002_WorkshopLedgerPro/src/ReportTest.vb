@@ -17,7 +17,7 @@ Public NotInheritable Class ReportTest
 
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         ' Migrations run first so every repository and report query below finds its tables.
-        Call New Migration.MigrationRunner(provider, Nothing).Run()
+        Call New MigrationRunner(provider, Nothing).Run()
 
         ' The Owner-role actor used for every service call in the fixture.
         Dim actorId As Long = New SecurityService(provider).CreateUser(
@@ -215,7 +215,7 @@ Public NotInheritable Class ReportTest
         ' licence may or may not carry it. Its absence must refuse the
         ' report to an Owner (whose permission grid otherwise allows
         ' everything); its presence must allow.
-        Dim perms = Licensing.PermissionChecker.Load(provider)
+        Dim perms = PermissionChecker.Load(provider)
         ' A FeatureGate built with Nothing carries no licence features, so this guard stands
         ' for an Owner on a licence without the WIP feature.
         Dim lockedGuard As New Licensing.AccessGuard(

@@ -20,7 +20,7 @@ Public NotInheritable Class SampleDataTest
     ''' </summary>
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         Call New MigrationRunner(provider).Run()
-        Dim actor As Long = New SecurityService(provider).CreateUser("demoactor", "Pass-1234", "Demo Actor", "Owner").UserId
+        Dim actor As Long = New SecurityService(provider).CreateUser("demoactor", "Pass-1234", "Demo Actor", "Owner", False).UserId
         ' Everything checked below comes from this single Load call, made with the new Owner's id.
         Call New SampleDataService(provider).Load(actor, "Setup Wizard")
 

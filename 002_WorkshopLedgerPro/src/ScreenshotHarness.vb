@@ -57,7 +57,7 @@ Public NotInheritable Class ScreenshotHarness
                 ' The passphrase comes from the keystore under the app's config folder rather than
                 ' from any argument, so it never appears on the command line or in the console
                 ' output.
-                key = Syrara.DataProtection.KeyStore.Acquire(AppPaths.ConfigFolder, allowCreate:=True).DatabasePassphrase
+                key = Syrara.DataProtection.KeyStore.Acquire(AppPaths.ConfigFolder, databaseExists:=False).DatabasePassphrase
                 Console.WriteLine("encrypted corpus: opened via the machine keystore (no --key needed)")
             Catch ex As Exception
                 Console.WriteLine("this corpus is encrypted and its key store is not on this machine: " & ex.Message)

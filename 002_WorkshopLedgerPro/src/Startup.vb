@@ -17,7 +17,9 @@ Module Startup
    ''' <summary>
    ''' Application entry point:
    '''  1. Enables TLS 1.2 and installs the licensing and data-protection profiles.
-   '''  2. If --migrate, --repair-wip or --verify-package is present, hands off to that tool and exits (no UI).
+   '''  2. If --migrate, --repair-wip, --verify-package or one of the developer tool flags (--screenshots,
+   '''     --seed-uat, --verify-existing, --provision-uat, --stress-test, --report-smoke, --print-smoke,
+   '''     --receipt-smoke, --regression) is present, hands off to that tool and exits.
    '''  3. If first run has not been completed, shows frmSetupWizard. Otherwise, it upgrades a
    '''     plaintext database, opens the existing database and runs migrations.
    '''  4. Shows the login form; after the first login initialises the licence (activation if needed).
@@ -48,7 +50,7 @@ Module Startup
       ' UNATTENDED MIGRATION MODE - run headless and exit, never show UI.
       ' ---------------------------------------------------------------
       Dim args = Environment.GetCommandLineArgs()
-      ' The three headless flags are checked in this order, so if more than one is given only the
+      ' The headless flags are checked in this order, so if more than one is given only the
       ' first listed here runs. A tool starts after both profiles are installed but before Main
       ' has created any folders, loaded config or opened a database.
       If args.Any(Function(a) String.Equals(a, "--migrate", StringComparison.OrdinalIgnoreCase)) Then
@@ -75,6 +77,20 @@ Module Startup
          Environment.Exit(LicencePackageCli.Run(args))
          Return
       End If
+
+      ' ---------------------------------------------------------------
+      ' DEVELOPER TOOLS - each runs headless (the screenshot harness opens its own forms) and
+      ' exits with the tool's return value, like the three above.
+      ' ---------------------------------------------------------------
+      If HasFlag(args, "--screenshots") Then Environment.Exit(ScreenshotHarness.Run(args)) : Return
+      If HasFlag(args, "--seed-uat") Then Environment.Exit(UatSeedCli.Run(args)) : Return
+      If HasFlag(args, "--verify-existing") Then Environment.Exit(UatSeedCli.RunVerifyExisting(args)) : Return
+      If HasFlag(args, "--provision-uat") Then Environment.Exit(UatSeedCli.RunProvisionUat(args)) : Return
+      If HasFlag(args, "--stress-test") Then Environment.Exit(StressHarness.Run(args)) : Return
+      If HasFlag(args, "--report-smoke") Then Environment.Exit(ReportSmoke.Run()) : Return
+      If HasFlag(args, "--print-smoke") Then Environment.Exit(PrintSmoke.Run()) : Return
+      If HasFlag(args, "--receipt-smoke") Then Environment.Exit(ReceiptSmoke.Run()) : Return
+      If HasFlag(args, "--regression") Then Environment.Exit(RegressionRunner.RunAll()) : Return
 
       ' Both calls must come before any form is created, so they follow the headless checks and
       ' precede the wizard and login forms.
@@ -302,6 +318,11 @@ Module Startup
             MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
          Return False
       End Try
+   End Function
+
+   ' True when the command line holds the flag, in any case.
+   Private Function HasFlag(args As String(), flag As String) As Boolean
+      Return args.Any(Function(a) String.Equals(a, flag, StringComparison.OrdinalIgnoreCase))
    End Function
 
 End Module

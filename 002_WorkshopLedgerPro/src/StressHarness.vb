@@ -324,7 +324,7 @@ Public NotInheritable Class StressHarness
             ' The ReportService and its fresh provider are built inside the watchdogged lambda.
             ' Connection opening therefore counts toward each report's time and runs on the worker
             ' thread, away from _db.
-            Dim elapsed = RunWithTimeout(Sub() probe.Value(New ReportService(NewProvider())), ReportCapMs)
+            Dim elapsed = RunWithTimeout(Sub() probe.Value.Invoke(New ReportService(NewProvider())), ReportCapMs)
             ' ReportCapMs equals ReportMs (both 5000). A watchdog hit returns 5001, which always
             ' prints as a MISS against the 5000 target.
             AddTiming("report: " & probe.Key, elapsed, ReportMs)

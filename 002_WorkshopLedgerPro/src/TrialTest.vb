@@ -24,7 +24,7 @@ Public NotInheritable Class TrialTest
     ''' </summary>
     Protected Overrides Sub RunChecks(provider As IDbProvider)
         Call New MigrationRunner(provider).Run()
-        Dim actor As Long = New SecurityService(provider).CreateUser("trialactor", "Pass-1234", "Trial Actor", "Owner").UserId
+        Dim actor As Long = New SecurityService(provider).CreateUser("trialactor", "Pass-1234", "Trial Actor", "Owner", False).UserId
 
         ' ---- 1. the customer cap (max_customers=2) — a TRIAL machine at the cap refuses ----
         Dim saved As FeatureGate = FeatureGate.Current

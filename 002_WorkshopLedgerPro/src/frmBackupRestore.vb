@@ -385,7 +385,7 @@ Public Class frmBackupRestore
             Return False
         End If
 
-        Dim ks As KeyStoreData
+        Dim ks As RecoveredSecrets
         Try
             ks = RecoveryBundle.Import(bundle, userKey)
         Catch ex As Exception
@@ -407,7 +407,7 @@ Public Class frmBackupRestore
             ' An existing key store is never overwritten, so a machine whose own key simply did
             ' not match this backup keeps it; errors here are ignored and the restore goes on with
             ' the recovered key.
-            If Not restoreKs.Exists() Then restoreKs.RestoreFrom(ks)
+            If Not restoreKs.Exists() Then restoreKs.RestoreFrom(ks.DatabasePassphrase)
         Catch
         End Try
 

@@ -227,8 +227,8 @@ Public Class frmLicenceInfo
         ' The same networked test that picks the deactivation mode also picks the wording of the
         ' replace declaration.
         Dim replaceMode As frmReplaceLicence.ReplaceMode =
-            If(IsNetworkedInstall, frmReplaceLicence.ReplaceMode.NetworkedStation,
-                                    frmReplaceLicence.ReplaceMode.SinglePc)
+            If(IsNetworkedInstall, frmReplaceLicence.ReplaceMode.RefuseNetworked,
+                                    frmReplaceLicence.ReplaceMode.ConfirmSinglePc)
 
         Dim confirmed As Boolean = False
         Using declaration As New frmReplaceLicence(_context, replaceMode)

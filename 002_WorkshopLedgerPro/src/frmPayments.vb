@@ -1,6 +1,6 @@
 Imports System.Data
 Imports System.Windows.Forms
-Imports ThermalReceiptPrinter
+Imports WorkshopLedgerPro.ThermalReceiptPrinter
 
 Public Class frmPayments
     Inherits ThemedForm

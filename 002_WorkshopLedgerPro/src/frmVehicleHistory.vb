@@ -170,7 +170,7 @@ Public Class frmVehicleHistory
             Dim launch = MessageLauncher.LaunchWaMe(m.Url)
             ' m.E164 is the destination number as the composer returns it, and it is shown in
             ' both outcomes.
-            _lblInfo.Text = If(launch = LaunchResult.Opened,
+            _lblInfo.Text = If(launch = LaunchResult.Launched,
                 "WhatsApp opened for " & m.E164 & " (message copied to clipboard).",
                 "WhatsApp could not be opened; the message was copied to the clipboard for " & m.E164 & ".")
         Catch ex As Exception
