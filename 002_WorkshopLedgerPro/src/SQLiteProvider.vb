@@ -207,10 +207,11 @@ Public Class SQLiteProvider
     ' Shared SQLite corrupts under multiple writers over a network share.
     ' Refuse to run from a \\server\ path OR any mounted network drive.
     Private Shared Sub GuardNotNetworkPath(databasePath As String)
-        ' Relative paths resolve against the current directory before the check; a full path
-        ' starting with \\ counts as network.
+        ' Relative paths resolve against the current directory before the check; a path starting
+        ' with \\ as given or once resolved counts as network. The path as given is tested too:
+        ' where \ is no separator (Mono), GetFullPath puts \\server\share under the current folder.
         Dim full = Path.GetFullPath(databasePath)
-        Dim unc = full.StartsWith("\\", StringComparison.Ordinal)
+        Dim unc = databasePath.StartsWith("\\", StringComparison.Ordinal) OrElse full.StartsWith("\\", StringComparison.Ordinal)
         If Not unc Then
             Try
                 Dim root = Path.GetPathRoot(full)

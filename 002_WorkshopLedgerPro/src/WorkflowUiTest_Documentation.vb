@@ -73,8 +73,9 @@ Public NotInheritable Class WorkflowUiTest_Documentation
                   "manifest: document " & (i + 1) & " is '" & PinnedFileNames(i) & "' (was '" & docs(i).FileName & "')")
         Next
         ' The folder need not exist, because PathFor is checked purely as string composition.
-        ' It must join the folder and the first manifest file name with a single backslash.
-        Check(DocumentationLibrary.PathFor(docs(0), "C:\SomeApp\Docs") = "C:\SomeApp\Docs\WLP_QuickStart_Guide.pdf",
+        ' It must join the folder and the first manifest file name with a single directory
+        ' separator (a backslash on Windows, a slash under Mono).
+        Check(DocumentationLibrary.PathFor(docs(0), "C:\SomeApp\Docs") = "C:\SomeApp\Docs" & Path.DirectorySeparatorChar & "WLP_QuickStart_Guide.pdf",
               "manifest: PathFor composes the folder and the pinned file name")
     End Sub
 

@@ -6,8 +6,6 @@
 ' Usage:  mono LicenceServer.exe [port] [logfile]
 '   port     default 8787; listens on http://127.0.0.1:<port>/ only (loopback).
 '   logfile  default: env LICENCE_STUB_LOG, else licence-server.log in the current folder.
-'   env LICENCE_STUB_STATUS  HTTP status for refusals (default 200). HttpLicenseTransport also
-'            hands a non-2xx reply's non-blank body to the parser, so e.g. 403 behaves the same.
 '
 ' Refusal envelope, as ServerActivationClient.Parse and HeartbeatClient read it:
 '   {"success":false,"error_code":"LICENCE_NOT_FOUND","licence_status":"unknown","message":"..."}
@@ -37,9 +35,6 @@ Module Program
         _logPath = If(args.Length > 1, args(1), Environment.GetEnvironmentVariable("LICENCE_STUB_LOG"))
         If String.IsNullOrEmpty(_logPath) Then _logPath = "licence-server.log"
         _logPath = Path.GetFullPath(_logPath)
-        Dim status As Integer = 200
-        Dim envStatus = Environment.GetEnvironmentVariable("LICENCE_STUB_STATUS")
-        If Not String.IsNullOrEmpty(envStatus) Then Integer.TryParse(envStatus, status)
 
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
@@ -49,7 +44,7 @@ Module Program
             Console.Error.WriteLine("cannot listen on 127.0.0.1:" & port & ": " & ex.Message)
             Return 1
         End Try
-        Log("started on http://127.0.0.1:" & port & "/ (refuses everything, status " & status & "), log " & _logPath)
+        Log("started on http://127.0.0.1:" & port & "/ (refuses everything), log " & _logPath)
         While listener.IsListening
             Dim ctx As HttpListenerContext
             Try
@@ -59,7 +54,7 @@ Module Program
                 Exit While
             End Try
             Try
-                Handle(ctx, status)
+                Handle(ctx)
             Catch ex As Exception
                 Log("error handling request: " & ex.Message)
                 Try : ctx.Response.Abort() : Catch : End Try
@@ -68,7 +63,7 @@ Module Program
         Return 0
     End Function
 
-    Private Sub Handle(ctx As HttpListenerContext, refusalStatus As Integer)
+    Private Sub Handle(ctx As HttpListenerContext)
         Dim req = ctx.Request
         Dim body As String
         Using sr As New StreamReader(req.InputStream, Encoding.UTF8)
@@ -89,7 +84,7 @@ Module Program
         Log(req.HttpMethod & " " & path & " endpoint=" & endpoint & " licence_number=" & licence &
             " user_agent=" & req.UserAgent & " body=" & body)
 
-        Dim status As Integer = refusalStatus
+        Dim status As Integer = 200
         Dim reply As New JObject(New JProperty("success", False))
         If Not String.Equals(req.HttpMethod, "POST", StringComparison.OrdinalIgnoreCase) Then
             status = 405
