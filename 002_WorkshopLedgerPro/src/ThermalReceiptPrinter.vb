@@ -99,10 +99,14 @@ Public NotInheritable Class ThermalReceiptPrinter
 
         Try
             Using doc As New PrintDocument()
-                doc.PrinterSettings.PrinterName = printerName
-                ' IsValid is false when the named printer is not installed, so that case returns
-                ' PrinterUnavailable before any printing is attempted.
-                If Not doc.PrinterSettings.IsValid Then
+                ' The name is matched against InstalledPrinters (case-insensitively, as printer
+                ' names are) and only an installed name is set, so a printer that is not installed,
+                ' or a spooler that is not running, returns PrinterUnavailable before any printing
+                ' is attempted rather than failing in the PrinterName setter.
+                Dim installed = PrinterSettings.InstalledPrinters.Cast(Of String)().FirstOrDefault(
+                    Function(p) String.Equals(p, printerName, StringComparison.OrdinalIgnoreCase))
+                If installed IsNot Nothing Then doc.PrinterSettings.PrinterName = installed
+                If installed Is Nothing OrElse Not doc.PrinterSettings.IsValid Then
                     Return New DispatchResult With {.Status = DispatchStatus.PrinterUnavailable,
                         .Message = "Receipt printer '" & printerName & "' is offline or not installed. The payment is recorded — reprint when the printer is ready."}
                 End If

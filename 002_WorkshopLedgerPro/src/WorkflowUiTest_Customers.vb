@@ -269,7 +269,13 @@ Public NotInheritable Class WorkflowUiTest_Customers
                 histSent.Add(m)
                 Return Nothing
             End Function
+        ' The sink sits behind EmailService's set-up check, so SMTP host and from-address are
+        ' saved for these sends; the Finally puts the machine config back as it was.
+        Dim histRealCfg = ConfigService.Load()
         Try
+            Dim histSmtp = ConfigService.Load()
+            histSmtp.SmtpHost = "smtp.example.com" : histSmtp.SmtpFromAddress = "shop@example.com"
+            ConfigService.Save(histSmtp)
             ' This second history form is given the full Owner guard and the actor, which the
             ' print, WhatsApp and email actions below use.
             Dim hc2 As New frmVehicleHistory(provider, plateV, FullGuardFor(provider),
@@ -351,6 +357,7 @@ Public NotInheritable Class WorkflowUiTest_Customers
             ' Restoring the real sender in Finally keeps the capture sink from leaking into
             ' later suites, even when a check throws.
             EmailService.SendFunc = histRealSend
+            ConfigService.Save(histRealCfg)
         End Try
 
         ' ==========================================================
