@@ -718,7 +718,11 @@ Public NotInheritable Class LayoutSanityTest
                 ' skipped.
                 If lbl IsNot Nothing AndAlso Not lbl.AutoSize AndAlso lbl.Dock = DockStyle.None AndAlso
                    Not String.IsNullOrEmpty(lbl.Text) AndAlso lbl.Height < 30 Then
-                    Dim need As Size = TextRenderer.MeasureText(lbl.Text, lbl.Font)
+                    ' The label's own preferred size is the room its text needs as this platform
+                    ' paints a label: on Windows, TextRenderer's measure (with the same GDI margins
+                    ' the label draws with) plus any border and padding. Mono's
+                    ' TextRenderer.MeasureText pads by 9px that its labels do not draw with.
+                    Dim need As Size = lbl.GetPreferredSize(Size.Empty)
                     ' This compares the unwrapped text width with the label width, with no
                     ' tolerance. Text needing 120px fails in a 100px label and passes at exactly
                     ' 120px.
@@ -733,10 +737,9 @@ Public NotInheritable Class LayoutSanityTest
                    Not String.IsNullOrEmpty(lbl.Text) AndAlso lbl.Height >= 30 AndAlso
                    lbl.Text.IndexOf(ChrW(10)) < 0 Then
                     ' The label width is clamped to at least 1 so a zero-width label still gives a
-                    ' measurable wrap. The unlimited height lets the text wrap as far as it needs.
-                    Dim wrapped As Size = TextRenderer.MeasureText(lbl.Text, lbl.Font,
-                        New Size(Math.Max(1, lbl.Width), Integer.MaxValue),
-                        TextFormatFlags.WordBreak)
+                    ' measurable wrap. A height of 0 leaves the height unbounded, so the text wraps
+                    ' as far as it needs, laid out by the label as above.
+                    Dim wrapped As Size = lbl.GetPreferredSize(New Size(Math.Max(1, lbl.Width), 0))
                     ' There is 1px of slack. Text that wraps to 46px passes in a 45px label and
                     ' fails in a 44px one.
                     Check(wrapped.Height <= lbl.Height + 1,
