@@ -80,6 +80,7 @@ Public NotInheritable Class RegressionRunner
             New SearchTest(),
             New PhotoTest(),
             New UiDateFormatTest(),
+            New UncoveredJobsTest(),
             New ScreenshotRegistryTest()}
     End Function
 
