@@ -72,6 +72,21 @@ Public NotInheritable Class ReceiptSmoke
                 .Description = "Brake labour", .PaymentMethod = "Cash", .PaidToName = "Workshop"
             }, owner, "Manager")
 
+            ' Issue a part to the job before it is invoiced: an invoice seals the job to
+            ' new charges (ChargeSealGuard).
+            Dim partId As Long = New InventoryItemRepository(provider).Insert(New InventoryItem With {
+                .ItemName = "Brake pad", .PartCondition = "New", .UnitOfMeasure = "set",
+                .QuantityOnHand = 10D, .AverageCost = 3000D, .SellingPrice = 7500D
+            })
+            ' Issues 2 of the 10 sets on hand to the same job; the returned id is what the
+            ' slip generator reads.
+            Dim issueId As Long = New InventoryService(provider).IssueToJob(New StockIssue With {
+                .JobCardId = jobId, .IssuedToName = "Sunday (Tech)",
+                .Lines = New List(Of StockIssueLine) From {
+                    New StockIssueLine With {.InventoryItemId = partId, .Quantity = 2D}
+                }
+            }, owner, "Storekeeper")
+
             ' Invoice the job with a labour line and a parts line,
             ' then take a part-payment — gives us an invoice + a payment.
             Dim invoices As New InvoiceService(provider)
@@ -103,20 +118,8 @@ Public NotInheritable Class ReceiptSmoke
             ' Statement reuses the customer's invoice + payment history above.
             billingPrint.GenerateStatementPdf(customerId, statementA4)
 
-            ' Issue a part and render its slip — pins the issue-slip.pdf
+            ' Render the issue slip of the part issued above — pins the issue-slip.pdf
             ' output path so an inventory reprint regression is caught here.
-            Dim partId As Long = New InventoryItemRepository(provider).Insert(New InventoryItem With {
-                .ItemName = "Brake pad", .PartCondition = "New", .UnitOfMeasure = "set",
-                .QuantityOnHand = 10D, .AverageCost = 3000D, .SellingPrice = 7500D
-            })
-            ' Issues 2 of the 10 sets on hand to the same job; the returned id is what the
-            ' slip generator reads.
-            Dim issueId As Long = New InventoryService(provider).IssueToJob(New StockIssue With {
-                .JobCardId = jobId, .IssuedToName = "Sunday (Tech)",
-                .Lines = New List(Of StockIssueLine) From {
-                    New StockIssueLine With {.InventoryItemId = partId, .Quantity = 2D}
-                }
-            }, owner, "Storekeeper")
             ' Call lets a method on a New expression stand as a statement in Visual Basic.
             Call New InventoryPrintService(provider).GenerateIssueSlip(issueId, issueSlip)
 

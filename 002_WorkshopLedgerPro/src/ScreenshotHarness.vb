@@ -285,11 +285,9 @@ Public NotInheritable Class ScreenshotHarness
         AddDialog(shots, True, "Dialog — Replace licence (networked refusal)",
             Function() CType(New frmReplaceLicence(SpecimenLicence(), frmReplaceLicence.ReplaceMode.RefuseNetworked), Form))
 
-        ' Documentation ships a real bundle path on a live install; the harness
-        ' has no shipped bundle, so point it at a nonexistent folder. frmDocumentation
-        ' still renders its full chrome and its missing-file empty state.
+        ' Documentation opens on the bundle shipped in the Docs folder beside the exe.
         AddDialog(shots, True, "Dialog — Documentation",
-            Function() CType(New frmDocumentation(IO.Path.Combine(IO.Path.GetTempPath(), "WLPShotDocs_" & Guid.NewGuid().ToString("N")), Nothing), Form))
+            Function() CType(New frmDocumentation(Nothing, Nothing), Form))
 
         ' The two DB-backed record pickers.
         AddDialog(shots, True, "Dialog — Pick customer / vehicle", Function() CType(New frmPickCustomerVehicle(provider, Nothing, Nothing, False), Form))
@@ -374,6 +372,7 @@ Public NotInheritable Class ScreenshotHarness
                 ' The form is drawn from its own top-left corner, so its off-screen location does
                 ' not affect the image.
                 f.DrawToBitmap(bmp, New Rectangle(0, 0, w, h))
+                DrawChildren(f, f, bmp)
                 bmp.Save(IO.Path.Combine(outDir, name), Imaging.ImageFormat.Png)
             End Using
             ' A bare file name is returned because the sheet sits in the same folder and links to
@@ -393,6 +392,23 @@ Public NotInheritable Class ScreenshotHarness
             End Try
         End Try
     End Function
+
+    ''' Mono's DrawToBitmap paints a control without its children, so every visible child is
+    ''' painted over its parent at its own place on the form, back to front, and then its own
+    ''' children in turn. Where DrawToBitmap already paints children this repaints the same pixels.
+    Private Shared Sub DrawChildren(ByVal f As Form, ByVal parent As Control, ByVal bmp As Bitmap)
+        For i As Int32 = parent.Controls.Count - 1 To 0 Step -1
+            Dim c As Control = parent.Controls(i)
+            If Not c.Visible Then Continue For
+            Dim r As New Rectangle(f.PointToClient(parent.PointToScreen(c.Location)), c.Size)
+            c.DrawToBitmap(bmp, r)
+            ' A text box's border is window chrome that DrawToBitmap leaves out on Mono.
+            If TypeOf c Is TextBoxBase AndAlso DirectCast(c, TextBoxBase).BorderStyle <> BorderStyle.None Then
+                Using g As Graphics = Graphics.FromImage(bmp) : ControlPaint.DrawBorder3D(g, r, Border3DStyle.Sunken) : End Using
+            End If
+            DrawChildren(f, c, bmp)
+        Next
+    End Sub
 
     Private Shared Function ScalarLong(ByVal provider As IDbProvider, ByVal sql As String, ByVal ParamArray args() As Object) As Long
         Try

@@ -96,6 +96,7 @@ Public NotInheritable Class StressHarness
         ' with the key so a KEYED target is measured encrypted.
         Dim provider As IDbProvider
         Dim isSqlite As Boolean
+        Dim jobs As Long
         Try
             ' Any spec containing '=' is treated as a SQL Server connection string, and everything
             ' else as a SQLite path. A key supplied with a SQL Server spec is never used.
@@ -106,14 +107,15 @@ Public NotInheritable Class StressHarness
                 provider = New SQLiteProvider(targetSpec, key)
                 isSqlite = True
             End If
+            ' The seeder must have run first (tblJobCards is the canary: verify a
+            ' seeded target is present before measuring). This first query is also where a
+            ' target that cannot be reached or opened fails.
+            jobs = Convert.ToInt64(provider.ExecuteScalar("SELECT COUNT(*) FROM tblJobCards"))
         Catch ex As Exception
             Console.WriteLine("error: cannot open target -- " & ex.Message)
             Return 2
         End Try
 
-        ' The seeder must have run first (tblJobCards is the canary: verify a
-        ' seeded target is present before measuring).
-        Dim jobs = Convert.ToInt64(provider.ExecuteScalar("SELECT COUNT(*) FROM tblJobCards"))
         ' An empty job table means the 'full' tier was never seeded. The run stops with exit code
         ' 2 instead of timing queries over empty tables.
         If jobs = 0 Then
