@@ -8,8 +8,9 @@ Imports PdfSharp.Pdf.IO
 ''' opens for it: printing a job card, the issue slip, the debtors' WhatsApp reminder, the
 ''' dashboard figures, saving Settings, saving the permission grid, and restoring a backup. A
 ''' form with no test seam for the step is driven the way a user drives it: the button is
-''' found by its caption and pressed. Where the button's handler stops at a MessageBox or a
-''' file dialog, the suite calls the same service with the same arguments the handler passes.
+''' found by its caption and pressed, and the restore's file dialog and MessageBoxes are
+''' answered the same way. Where another handler stops at a MessageBox or a browser, the suite
+''' calls the same service with the same arguments the handler passes.
 ''' </summary>
 Public NotInheritable Class UncoveredJobsTest
     Inherits TestSuiteBase
@@ -148,9 +149,9 @@ Public NotInheritable Class UncoveredJobsTest
                   "JOB-42: saving the permission grid grants Technician '" & key & "' to PermissionChecker")
         End Using
 
-        ' Job 46 -- restore. The backup is taken through the form's own USB path; the Restore
-        ' button stops at an OpenFileDialog and a MessageBox, so its steps (a pre-restore backup of
-        ' the live file, then the backup copied over it) are run as OnRestore runs them.
+        ' Job 46 -- restore. The backup is taken through the form's own USB path, a customer is
+        ' deleted, and "Restore…" is pressed: its file dialog is given the backup, its question is
+        ' answered Yes and its closing message OK.
         Dim work = Path.Combine(Path.GetTempPath(), "WLPUncRestore_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(work)
         Try
@@ -161,22 +162,23 @@ Public NotInheritable Class UncoveredJobsTest
                 .FullName = "Restore Me", .PhoneNumber = "08039999999", .CustomerType = "Individual"})
             Dim usb = Path.Combine(work, "usb")
             Directory.CreateDirectory(usb)
-            Dim backupPath As String, backupMsg As String
             Using br As New frmBackupRestore(live, Nothing, livePath, actorId, owner.FullName)
+                ShowHidden(br)
                 br.TestSetDrives(New List(Of String) From {usb})
-                backupPath = br.TestResolveUsbTarget()
-                backupMsg = br.TestUsbMessage()
+                Dim backupPath = br.TestResolveUsbTarget()
+                Dim backupMsg = br.TestUsbMessage()
+                live.ExecuteNonQuery("DELETE FROM tblCustomers WHERE CustomerId = @a", keepId)
+                Using Answer(backupPath, "Yes", "OK")
+                    Press(br, "Restore…")
+                End Using
+                Const done = "Restored. Pre-restore backup: "
+                Dim info = Find(Of Label)(br, Function(l) l.Text.StartsWith(done, StringComparison.Ordinal))
+                Dim pre = If(info Is Nothing, "", info.Text.Substring(done.Length))
+                Dim back = New CustomerRepository(New SQLiteProvider(livePath)).GetById(keepId)
+                Check(backupMsg.StartsWith("Backup complete", StringComparison.Ordinal) AndAlso back IsNot Nothing AndAlso
+                      back.FullName = "Restore Me" AndAlso pre.StartsWith(livePath & ".pre-restore-", StringComparison.Ordinal) AndAlso File.Exists(pre),
+                      "JOB-46: 'Restore…' puts the form's backup back, bringing back a customer deleted after it was taken, and keeps a pre-restore backup")
             End Using
-            live.ExecuteNonQuery("DELETE FROM tblCustomers WHERE CustomerId = @a", keepId)
-            Dim pre = livePath & ".pre-restore-" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".db"
-            Dim preOk = BackupService.BackupSqlite(livePath, pre, "").Success
-            Dim back As Customer = Nothing
-            If backupMsg.StartsWith("Backup complete", StringComparison.Ordinal) AndAlso preOk Then
-                File.Copy(backupPath, livePath, True)
-                back = New CustomerRepository(New SQLiteProvider(livePath)).GetById(keepId)
-            End If
-            Check(back IsNot Nothing AndAlso back.FullName = "Restore Me",
-                  "JOB-46: restoring the form's backup brings back a customer deleted after it was taken")
         Finally
             SQLiteProvider.ClearConnectionPools()
             Try : Directory.Delete(work, True) : Catch : End Try
@@ -214,6 +216,29 @@ Public NotInheritable Class UncoveredJobsTest
         b.PerformClick()
         Application.DoEvents()
     End Sub
+
+    ''' <summary>
+    ''' Answers the modal dialogs a pressed button opens, in turn, as a user would: a reply is typed
+    ''' into a file dialog's file-name box and Open pressed, or else names the button to press. A
+    ''' dialog with no matching button, or beyond the replies, is closed, so a wrong turn fails the
+    ''' check instead of waiting. The press is posted, so a dialog it opens gets answered too.
+    ''' </summary>
+    Private Shared Function Answer(ParamArray replies As String()) As Timer
+        Dim left As New Queue(Of String)(replies)
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim dlg = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal)
+                               If dlg Is Nothing Then Return
+                               If left.Count = 0 Then dlg.Close() : Return
+                               Dim reply = left.Dequeue()
+                               Dim name = Find(Of ComboBox)(dlg, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                               If name IsNot Nothing Then name.Text = reply : reply = "Open"
+                               Dim b = Find(Of Button)(dlg, Function(x) x.Text.Replace("&", "") = reply)
+                               If b Is Nothing Then dlg.Close() Else dlg.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
+                           End Sub
+        t.Start()
+        Return t
+    End Function
 
     Private Shared Function Find(Of T As Control)(root As Control, pick As Func(Of T, Boolean)) As T
         For Each c As Control In root.Controls
