@@ -53,7 +53,7 @@ Module Startup
       ' The headless flags are checked in this order, so if more than one is given only the
       ' first listed here runs. A tool starts after both profiles are installed but before Main
       ' has created any folders, loaded config or opened a database.
-      If args.Any(Function(a) String.Equals(a, "--migrate", StringComparison.OrdinalIgnoreCase)) Then
+      If HasFlag(args, "--migrate") Then
          ' Environment.Exit ends the process with the tool's return value as the exit code, so the
          ' Return below is not reached.
          Environment.Exit(MigrationCli.Run(args))
@@ -63,7 +63,7 @@ Module Startup
       ' ---------------------------------------------------------------
       ' WIP REPAIR MODE - run headless and exit, never show UI.
       ' ---------------------------------------------------------------
-      If args.Any(Function(a) String.Equals(a, "--repair-wip", StringComparison.OrdinalIgnoreCase)) Then
+      If HasFlag(args, "--repair-wip") Then
          Environment.Exit(WipRepairCli.Run(args))
          Return
       End If
@@ -73,7 +73,7 @@ Module Startup
       '     WorkshopLedgerPro.exe --verify-package "<path to a .wlplic or an activate-response .txt>"
       ' See LicencePackageCli. It runs the SHIPPED verifier verbatim — there is no second path.
       ' ---------------------------------------------------------------
-      If args.Any(Function(a) String.Equals(a, "--verify-package", StringComparison.OrdinalIgnoreCase)) Then
+      If HasFlag(args, "--verify-package") Then
          Environment.Exit(LicencePackageCli.Run(args))
          Return
       End If

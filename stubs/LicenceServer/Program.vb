@@ -24,7 +24,6 @@ Module Program
     Const RefusalMessage As String = "Licence stand-in: this licence number is not known to this server. Every request is refused."
     ReadOnly Endpoints As String() = {"activate.php", "deactivate.php", "heartbeat.php"}
     Private _logPath As String
-    Private ReadOnly _logLock As New Object()
 
     Function Main(args As String()) As Integer
         Dim port As Integer = 8787
@@ -112,13 +111,11 @@ Module Program
 
     Private Sub Log(line As String)
         Dim stamped = DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss.fff") & "Z " & line
-        SyncLock _logLock
-            Console.WriteLine(stamped)
-            Try
-                File.AppendAllText(_logPath, stamped & Environment.NewLine, New UTF8Encoding(False))
-            Catch ex As Exception
-                Console.Error.WriteLine("cannot write log " & _logPath & ": " & ex.Message)
-            End Try
-        End SyncLock
+        Console.WriteLine(stamped)
+        Try
+            File.AppendAllText(_logPath, stamped & Environment.NewLine, New UTF8Encoding(False))
+        Catch ex As Exception
+            Console.Error.WriteLine("cannot write log " & _logPath & ": " & ex.Message)
+        End Try
     End Sub
 End Module
