@@ -146,6 +146,12 @@ Public NotInheritable Class BillingTest
         ' invoice.
         Check(debtor.Outstanding = 6000D,
               "debtors: a part-paid invoice shows the derived outstanding balance (10000 - 4000)")
+        ' Earlier debtors owe whole amounts, so this balance is not the first row of the SUM column.
+        Dim koboJob As Long = SeedJob(provider, actorId, "Owes Kobo", "BILLDBT2")
+        Dim koboInvoiceId As Long = invoices.CreateFromJob(
+            NewInvoice(provider, koboJob), OneLine(1387.5D), actorId, "Manager")
+        Check(debtorFor(query, New InvoiceRepository(provider).GetById(koboInvoiceId).CustomerId).Outstanding = 1387.5D,
+              "debtors: a balance with kobo keeps them after a whole-naira debtor (1387.50)")
 
         '=== 11. The customer statement is a chronological ledger that closes at the outstanding balance ===
         Dim statement As List(Of BillingQueryService.StatementLine) = query.CustomerStatement(debtorInvoice.CustomerId)

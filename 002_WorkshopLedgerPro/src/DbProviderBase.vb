@@ -141,10 +141,13 @@ Public MustInherit Class DbProviderBase
         ' SQLite columns take their type from the declared column type; other providers use the
         ' reader's field type, or Object when it reports none.
         Dim isSQLite = String.Equals(ProviderName, "SQLite", StringComparison.OrdinalIgnoreCase)
+        ' An expression column (SUM(...), CASE ...) has no declared type, and the reader names the
+        ' first row's storage class for it instead, so such a column takes Object.
+        Dim schema = If(isSQLite AndAlso reader.FieldCount > 0, reader.GetSchemaTable(), Nothing)
         For i = 0 To reader.FieldCount - 1
             Dim fieldType As Type
             If isSQLite Then
-                fieldType = SqliteDeclaredColumnType(reader, i)
+                fieldType = If(True.Equals(schema.Rows(i)("IsExpression")), GetType(Object), SqliteDeclaredColumnType(reader, i))
             Else
                 fieldType = If(reader.GetFieldType(i), GetType(Object))
             End If

@@ -54,7 +54,7 @@ Public NotInheritable Class WorkflowUiTest_Inventory
         ' The supplier is inserted before any editor opens, so an editor populating its source
         ' list from active suppliers can offer the Market value "Ladipo" that TestSource sets
         ' below.
-        suppliers.Insert(New Supplier With {.SupplierName = "Ladipo Parts", .Market = "Ladipo"})
+        Dim ladipoId As Long = suppliers.Insert(New Supplier With {.SupplierName = "Ladipo Parts", .Market = "Ladipo"})
 
         ' One job is seeded for the whole run. Every issue and return below targets this jobId, so
         ' the job's parts view builds up lines across the run.
@@ -431,6 +431,10 @@ Public NotInheritable Class WorkflowUiTest_Inventory
         ' -- INV-008: a reorder level above on-hand lights the Low Stock -
         '    view. (Stock 17 still >= the default reorder 0, so the reorder
         '    level is raised first, through the real editor.) ---------------
+        ' The item is given a default supplier first, which the reorder-only edit must keep.
+        Dim withSupplier As InventoryItem = (New InventoryItemRepository(provider)).GetById(itemId)
+        withSupplier.DefaultSupplierId = ladipoId
+        Call New InventoryItemRepository(provider).Update(withSupplier)
         Dim reorderEdit As New frmInventoryItemEdit(provider, guard, itemId, Nothing, Nothing)
         ' The existing item is reopened by itemId and only the reorder field is set. The level of
         ' 50 is above the 17 on hand, so the item now qualifies as low stock.
@@ -441,6 +445,8 @@ Public NotInheritable Class WorkflowUiTest_Inventory
         Finally
             reorderEdit.Dispose()
         End Try
+        Check((New InventoryItemRepository(provider)).GetById(itemId).DefaultSupplierId.GetValueOrDefault() = ladipoId,
+              "INV-008: editing only the reorder level keeps the item's default supplier")
 
         Dim low As New frmLowStock(provider, guard)
         ShowHidden(low)

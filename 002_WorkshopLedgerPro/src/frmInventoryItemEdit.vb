@@ -159,6 +159,8 @@ Public Class frmInventoryItemEdit
                 ' A stored condition that is not one of the five choices leaves the first one
                 ' selected.
                 If _cboCondition.Items.Contains(it.PartCondition) Then _cboCondition.SelectedItem = it.PartCondition
+                ' A stored supplier that is not listed leaves "(none)" selected.
+                _cboSupplier.SelectedIndex = _suppliers.FindIndex(Function(s) it.DefaultSupplierId.Equals(s.SupplierId)) + 1
             End If
         Else
             _lblInfo.Text = "Leave code blank to auto-assign."
