@@ -155,6 +155,6 @@ Public NotInheritable Class DateBasisTest
         Dim stamp = Date.Parse(utcIso, CultureInfo.InvariantCulture,
                                DateTimeStyles.RoundtripKind)
         stamp = TimeZoneInfo.ConvertTimeFromUtc(stamp.ToUniversalTime(), tz)
-        Return stamp.ToString("yyyy-MM-dd")
+        Return stamp.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
     End Function
 End Class
