@@ -165,7 +165,18 @@ Public NotInheritable Class EncryptionUpgradeService
             Dim legacyBackup = dbPath & ".preenc.bak"
             SafeDelete(legacyBackup)
             File.Move(dbPath, legacyBackup)
-            File.Move(tmp, dbPath)
+            Try
+                File.Move(tmp, dbPath)
+            Catch moveEx As Exception
+                ' The plaintext is renamed back so the database path is never left empty.
+                Try
+                    File.Move(legacyBackup, dbPath)
+                Catch
+                    result.Message = $"Encryption upgrade failed while swapping files: {moveEx.Message}. The plaintext database is at {legacyBackup} and the verified encrypted copy at {tmp}. Backup: {preBackup}"
+                    Return result
+                End Try
+                Throw
+            End Try
             For Each side In New String() {"-wal", "-shm"}
                 SafeDelete(legacyBackup & side) ' orphans of the dead plaintext db
             Next
