@@ -602,6 +602,7 @@ Public Class frmTechnicians : Inherits ThemedForm
     End Sub
 
     Private Sub OpenEditor(technicianId As Long)
+        If _guard IsNot Nothing AndAlso Not _guard.CanAccess("Technicians.Edit") Then Return
         Using dlg = New frmTechnicianEdit(_provider, technicianId)
             ' Unlike the customer list, only an OK result reloads the grid; cancelling leaves
             ' the grid as it was.
