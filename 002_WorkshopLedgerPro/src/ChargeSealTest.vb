@@ -68,6 +68,9 @@ Public NotInheritable Class ChargeSealTest
                     "seal/segment: a new work segment cannot be added to an invoiced job")
         CheckSealed(Sub() Call New EstimateService(provider).AddLine(estimateId, New EstimateLine() With {.LineType = "Labour", .Description = "More", .Quantity = 1D, .UnitPrice = 100D}, oid, oname),
                     "seal/estimate-line: a line cannot be added to an estimate on an invoiced job")
+        Dim issuedLineId = Convert.ToInt64(provider.ExecuteScalar("SELECT MIN(l.StockIssueLineId) FROM tblStockIssueLines l INNER JOIN tblStockIssues s ON s.StockIssueId = l.StockIssueId WHERE s.JobCardId = @a", jobId))
+        CheckSealed(Sub() Call New InventoryService(provider).ReturnPart(New PartReturn() With {.StockIssueLineId = issuedLineId, .JobCardId = jobId, .Quantity = 1D, .ReturnType = "Good", .RestockToInventory = True}, oid, oname),
+                    "seal/part-return: a part return cannot credit an invoiced job")
 
         ' The form surfaces through (_guard ran clean) and shows the owner copy-line verbatim.
         Dim issueForm As New frmStockIssue(provider, fullGuard, jobId, oid, oname)

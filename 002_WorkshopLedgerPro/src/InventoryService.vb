@@ -217,6 +217,8 @@ Public Class InventoryService
         ' The original line supplies the item, the issued quantity and the unit cost used for the
         ' credit.
         If origLine Is Nothing Then Throw New InvalidOperationException("Issue line not found.")
+        ' Never post a return credit against a sealed (invoiced) job.
+        If ret.JobCardId.HasValue Then Call New ChargeSealGuard(_db).Guard(ret.JobCardId.Value)
 
         Dim nowIso As String = DateTime.UtcNow.ToString("o")
         ret.CreatedAt = nowIso
@@ -241,8 +243,8 @@ Public Class InventoryService
 
             newId = _stock.InsertReturn(conn, tx, ret)
 
-            ' Restock only when flagged.
-            If ret.RestockToInventory Then
+            ' Restock only when flagged and the part was taken from stock.
+            If ret.RestockToInventory AndAlso Not origLine.IsCustomerSupplied Then
                 ' Without the flag, for instance for a defective part that is not put back on the
                 ' shelf, the return is still recorded and still credits the job. Only the quantity
                 ' on hand stays unchanged.

@@ -591,6 +591,11 @@ Partial Public NotInheritable Class InventoryTest
             .StockIssueLineId = lineId, .JobCardId = jobId, .Quantity = 100D,
             .ReturnType = "Good"}, actorId, "Storekeeper")),
               "over-return beyond the issued quantity is refused")
+        ' A customer-supplied part was never taken from stock, so its return restocks nothing.
+        Dim cspLineId As Long = FirstIssueLineId(provider, inventory.IssueToJob(Issue(jobId, padId, 1D, True), actorId, "Storekeeper"))
+        inventory.ReturnPart(New PartReturn With {.StockIssueLineId = cspLineId, .JobCardId = jobId,
+            .Quantity = 1D, .ReturnType = "Good", .RestockToInventory = True}, actorId, "Storekeeper")
+        Check(items.GetById(padId).QuantityOnHand = 17D, "a customer-supplied return leaves QoH at 17")
 
         ' --- parts-line profit (NFR-001) ------------------------------------
         Check(iq.PartsProfitByJob(jobId) = 1050D,
