@@ -299,6 +299,26 @@ Public Class JobCardService
                 "' to '" & toStatus & "'. Allowed next: " & allowedText & ".")
         End If
 
+        ' Close / Complete is segment-gated: a parent with more than one segment
+        ' cannot become Completed / Closed while any segment is still open or in
+        ' progress. Cancel is NOT gated: all non-terminal segments are cancelled
+        ' with it via CascadeCancel below.
+        If Same(toStatus, Closed) OrElse Same(toStatus, Completed) Then
+            ' NonTerminalTitles lists only segments that are neither completed nor cancelled,
+            ' while SegmentCount counts every segment, terminal ones included.
+            Dim openTitles = _segments.NonTerminalTitles(jobCardId)
+            Dim segCount = _segments.SegmentCount(jobCardId)
+            ' Example: three segments with one still open throws "1 of 3 segments still open:
+            ' …". A single-segment job with its one segment open passes, because
+            ' CompleteSingleSegment completes that segment after the status is written.
+            If openTitles.Count > 0 AndAlso segCount > 1 Then
+                Throw New InvalidOperationException(
+                    "Job " & job.JobCardNumber & " cannot move to " & toStatus & ": " &
+                    CStr(openTitles.Count) & " of " & CStr(segCount) &
+                    " segments still open: " & String.Join(", ", openTitles) & ".")
+            End If
+        End If
+
         ' THE GATE: a job being put into Closed/Cancelled may not still carry
         ' uninvoiced work-in-progress. It must be invoiced out via Create Invoice
         ' (which relieves it), or written off with a reason (audited PostWriteOff
@@ -325,26 +345,6 @@ Public Class JobCardService
                 _audit.Write("Update", actorName, actorUserId, "JobCard", jobCardId,
                              job.JobCardNumber & ": WIP write-off " & uninvoiced.ToString("F2") &
                              " on " & toStatus & " -- " & wipWriteOffReason, Nothing, Nothing)
-            End If
-        End If
-
-        ' Close / Complete is segment-gated: a parent with more than one segment
-        ' cannot become Completed / Closed while any segment is still open or in
-        ' progress. Cancel is NOT gated: all non-terminal segments are cancelled
-        ' with it via CascadeCancel below.
-        If Same(toStatus, Closed) OrElse Same(toStatus, Completed) Then
-            ' NonTerminalTitles lists only segments that are neither completed nor cancelled,
-            ' while SegmentCount counts every segment, terminal ones included.
-            Dim openTitles = _segments.NonTerminalTitles(jobCardId)
-            Dim segCount = _segments.SegmentCount(jobCardId)
-            ' Example: three segments with one still open throws "1 of 3 segments still open:
-            ' …". A single-segment job with its one segment open passes, because
-            ' CompleteSingleSegment completes that segment after the status is written.
-            If openTitles.Count > 0 AndAlso segCount > 1 Then
-                Throw New InvalidOperationException(
-                    "Job " & job.JobCardNumber & " cannot move to " & toStatus & ": " &
-                    CStr(openTitles.Count) & " of " & CStr(segCount) &
-                    " segments still open: " & String.Join(", ", openTitles) & ".")
             End If
         End If
 

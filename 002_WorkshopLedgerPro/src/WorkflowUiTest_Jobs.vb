@@ -213,6 +213,12 @@ Public NotInheritable Class WorkflowUiTest_Jobs
             Check(segForm.TestCurrentStatus = "Delivered",
                   "JOB-009: the job cannot close while a segment is non-terminal")
             Check(segForm.TestError.Contains("AC check"), "JOB-009: the close block NAMES the open segment")
+            ' The same refused close, with WIP on the job and a write-off reason, writes nothing off.
+            Dim costs As New JobCostService(provider)
+            provider.RunInTransaction(Sub(conn, tx) costs.PostJobExpense(conn, tx, segJobId, 500D, Nothing, ownerId, ownerName))
+            segForm.TestMoveTo("Closed", Nothing, "Goodwill")
+            Check(costs.GetJobBalance(segJobId) = 500D, "JOB-009: a close refused for an open segment leaves the WIP unwritten-off")
+            provider.RunInTransaction(Sub(conn, tx) costs.PostJobExpenseReversal(conn, tx, segJobId, 500D, Nothing, ownerId, ownerName))
 
             ' Complete the remaining segment through the form, close goes through.
             segForm.TestCompleteSegment(ids(1))
