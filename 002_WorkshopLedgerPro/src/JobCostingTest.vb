@@ -165,7 +165,7 @@ Public NotInheritable Class JobCostingTest
     End Function
 
     ''' <summary>
-    ''' The action runs inline; False means it completed without throwing.
+    ''' The action runs inline; True means it threw an ArgumentException, False means it did not.
     ''' </summary>
     Private Shared Function ThrowsArg(action As Action) As Boolean
         Try
@@ -174,7 +174,7 @@ Public NotInheritable Class JobCostingTest
         Catch ex As ArgumentException
             Return True
         Catch ex As Exception
-            Return True
+            Return False
         End Try
     End Function
 
