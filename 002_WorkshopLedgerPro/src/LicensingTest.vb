@@ -183,7 +183,10 @@ Public NotInheritable Class LicensingTest
             ' each outcome, including the deployment gate. Installation is a throwaway
             ' temp dir; the clock is passed in explicitly.
             Dim tempInstall = TempDir()
-            ' The Finally deletes tempInstall even if a check or Initialize throws.
+            Dim sqlServerInstall = TempDir()
+            Dim internalInstall = TempDir()
+            Dim newTempInstall As String = Nothing
+            ' The Finally deletes the install folders even if a check or Initialize throws.
             Try
                 ' One manager handles every case below. Initialize takes the package text, a
                 ' SQL Server flag (as the deployment case shows), the running major version,
@@ -227,12 +230,12 @@ Public NotInheritable Class LicensingTest
                 ' allowSqlServer False sets both allow_sqlserver and allow_lan_mode false but
                 ' leaves allow_sqlite true. With the flag True on a fresh folder, the
                 ' deployment rule is the only thing that can refuse.
-                Dim deniedSqlServer = manager.Initialize(sqliteOnly, True, 1, nowUtc, TempDir())
+                Dim deniedSqlServer = manager.Initialize(sqliteOnly, True, 1, nowUtc, sqlServerInstall)
                 Check(deniedSqlServer.Outcome = LicenseOutcome.DeploymentBlocked,
                       "deployment gate: SQL Server on a SQLite-only licence is blocked (§32.2)")
                 ' A fresh folder keeps state left by the earlier cases out of the version
                 ' check.
-                Dim newTempInstall = TempDir()
+                newTempInstall = TempDir()
                 ' The running major version is 2 while the payload grants
                 ' major_version_entitlement 1. The good package is otherwise valid, so
                 ' UpgradeRequired comes from the version comparison.
@@ -245,7 +248,7 @@ Public NotInheritable Class LicensingTest
                     BuildPayload("WORKSHOPLEDGER_PRO", "PERPETUAL", "", "ACTIVE", True, "INTERNAL"))
                 ' INTERNAL differs from the good payload only in edition_code, and it also
                 ' gets a fresh install folder.
-                Dim internalResult = manager.Initialize(internalEd, False, 1, nowUtc, TempDir())
+                Dim internalResult = manager.Initialize(internalEd, False, 1, nowUtc, internalInstall)
                 ' EditionCode is compared ordinally, so the edition has to come through with
                 ' exactly this case.
                 Check(internalResult.Outcome = LicenseOutcome.Ok AndAlso
@@ -255,6 +258,9 @@ Public NotInheritable Class LicensingTest
                 ' TryDeleteDir swallows delete failures, so cleanup never hides the result of
                 ' a check.
                 TryDeleteDir(tempInstall)
+                TryDeleteDir(sqlServerInstall)
+                TryDeleteDir(newTempInstall)
+                TryDeleteDir(internalInstall)
             End Try
 
             ' ── (7) Guard predicates — the shared composition rule: feature gate FIRST,
@@ -396,6 +402,7 @@ Public NotInheritable Class LicensingTest
             ' only on what the store gave back, not on state held by the earlier manager.
             Check(New LicenseManager(verifier).Initialize(store.LoadText(), False, 1, DateTime.UtcNow, storeDir).IsOk,
                   "activation: the reloaded package initializes Ok (import -> persist -> reload -> verify)")
+            TryDeleteDir(storeDir)
         End Using
     End Sub
 
