@@ -63,7 +63,7 @@ Public NotInheritable Class OutputPathCollisionTest
             Dim third As String = UniqueOutputPath.Reserve(dir, "WLP-EST-000001-20260727-120000", ".pdf")
 
             Check(second <> first, "collision: an identical requested name yields a DIFFERENT path (not the same file)")
-            Check(Path.GetFileName(second).Contains("-2"), "collision: the second dispatch is the deterministic '-2' sibling (was " & Path.GetFileName(second) & ")")
+            Check(Path.GetFileName(second).Replace("WLP-EST-000001-20260727-120000", "").Contains("-2"), "collision: the second dispatch is the deterministic '-2' sibling (was " & Path.GetFileName(second) & ")")
             Check(Path.GetFileName(third).Contains("-3"), "collision: the third dispatch is '-3' (was " & Path.GetFileName(third) & ")")
 
             ' Nothing was overwritten: the first file still holds its bytes.
