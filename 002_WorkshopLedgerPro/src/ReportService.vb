@@ -404,7 +404,7 @@ Public Class ReportService
             "LEFT JOIN tblJobSegments seg ON seg.JobSegmentId = il.JobSegmentId " &
             "LEFT JOIN tblTechnicians st ON st.TechnicianId = seg.AssignedTechnicianId " &
             "LEFT JOIN tblTechnicians jt ON jt.TechnicianId = j.AssignedTechnicianId " &
-            "WHERE il.LineType = 'Labour' " &
+            "WHERE il.LineType = 'Labour' AND inv.InvoiceStatus <> 'Void' " &
             "AND j.DateClosed >= @a AND j.DateClosed < @b",
             toLo, toHi).Rows
             Dim tech As String = RowMap.GetString(dr, "Tech")

@@ -234,6 +234,19 @@ Public NotInheritable Class ReportTest
         ' JobCosting.View is checked against the locked guard only.
         Check(Not lockedGuard.CanAccess("JobCosting.View"),
               "JobCosting.* is gated by the same feature (control)")
+
+        ' ---- Technician Performance leaves out labour on a voided invoice ----
+        Dim techId As Long = New TechnicianRepository(provider).Insert(New Technician() With {.FullName = "Void Tech", .IsActive = True})
+        Dim jobC As Long = SeedJob(provider, actorId, "Void Owner", "RPTC001C")
+        Dim invC As Long = New InvoiceService(provider).CreateFromJob(
+            New Invoice() With {.JobCardId = jobC, .CustomerId = New JobCardRepository(provider).GetById(jobC).CustomerId},
+            New List(Of InvoiceLine) From {
+                New InvoiceLine() With {.LineType = "Labour", .Description = "Repair",
+                                        .Quantity = 1D, .UnitPrice = 4000D}}, actorId, "Manager")
+        Call New InvoiceService(provider).VoidInvoice(invC, "Raised in error", actorId, "Manager")
+        provider.ExecuteNonQuery("UPDATE tblJobCards SET AssignedTechnicianId = @a, DateClosed = @b WHERE JobCardId = @c", techId, todayUtc, jobC)
+        Check(Not reports.TechnicianPerformance(today, today).Rows.Exists(Function(row) row(0) = "Void Tech"),
+              "Technician Performance: labour on a voided invoice is not credited to the technician")
     End Sub
 
     ''' <summary>A report's grand total is conventionally the last total.</summary>
