@@ -139,7 +139,7 @@ Public NotInheritable Class ReportSmoke
                 ' and is handled by the Catch below.
                 Call New TabularReportDocument(kv.Value).GeneratePdf(pdfPath)
                 ' allPassed stays False once any file fails the check.
-                allPassed = allPassed AndAlso Check(log, IsPdf(pdfPath),
+                allPassed = allPassed And Check(log, IsPdf(pdfPath),
                     kv.Key & " rendered (" & SizeOf(pdfPath) & " bytes)")
             Next
             log.AppendLine("")
