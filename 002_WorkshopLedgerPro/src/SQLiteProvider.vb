@@ -81,7 +81,12 @@ Public Class SQLiteProvider
                 conn.Open()
                 ' A too-old engine throws InvalidOperationException, which the SqliteException
                 ' filters below don't catch, so it surfaces at once without retries.
-                If Not _versionVerified Then VerifySqliteVersion(conn)
+                Try
+                    If Not _versionVerified Then VerifySqliteVersion(conn)
+                Catch
+                    conn.Dispose()
+                    Throw
+                End Try
                 ' Write-ahead logging + busy timeout, both best-effort.
                 Try
                     If Not _isReadOnly Then ApplyPragma(conn, "PRAGMA journal_mode=WAL;")
