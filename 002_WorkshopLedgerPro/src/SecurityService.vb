@@ -161,7 +161,8 @@ Public Class SecurityService
         End If
 
         ' Failed: bump counter, and lock after threshold.
-        Dim newCount = user.FailedLoginCount + 1
+        ' A lock that parses here has already expired, so counting starts again from this failure.
+        Dim newCount = If(TryParseUtc(user.LockedUntil, lockedUntil), 1, user.FailedLoginCount + 1)
         Dim lockUntil As String = Nothing
         Dim willLock = False
         If newCount >= MaxFailedAttempts Then

@@ -47,6 +47,10 @@ Public NotInheritable Class SecurityTest
         ' right password does not lift the lock.
         Dim locked As LoginResult = security.VerifyLogin("locky", "Right-Pass-9")
         Check(Not locked.Success AndAlso locked.IsLockedOut, "5 failures lock the account even with the correct password")
+        ' Once the lock has run out, one more mistake starts a new count instead of relocking.
+        provider.ExecuteNonQuery("UPDATE tblUsers SET LockedUntil = @a WHERE Username = @b",
+                                 DateTime.UtcNow.AddMinutes(-1).ToString("o"), "locky")
+        Check(Not security.VerifyLogin("locky", "nope").IsLockedOut, "one wrong password after the lock has expired does not relock the account")
 
         ' Change password: wrong old password refused, correct old password accepted, new password works.
         Dim changer As AppUser = security.CreateUser("changer", "Old-Pass-1", "Change Test", "Manager", False)
