@@ -240,14 +240,17 @@ Public NotInheritable Class StressHarness
         ' Save: a status transition (on an Opened job) — the write half of the pair.
         Dim openedId = _db.ExecuteScalar("SELECT MIN(JobCardId) FROM tblJobCards WHERE CurrentStatus = 'Opened'")
         ' When no Opened job remains, the query returns DBNull and only the read half is timed.
+        Dim saveOk As Boolean = True
         If openedId IsNot Nothing AndAlso Not Convert.IsDBNull(openedId) Then
             Try
                 svc.ChangeStatus(Convert.ToInt64(openedId), "AwaitingInspection", 1, "Stress", Nothing, Nothing)
-            Catch
+            Catch ex As Exception
+                saveOk = False
+                Console.WriteLine("  job save probe error: " & ex.Message)
             End Try
         End If
         sw.Stop()
-        AddTiming("job open (full detail) + save (status change)", sw.ElapsedMilliseconds, JobOpenSaveMs)
+        AddTiming("job open (full detail) + save (status change)" & If(saveOk, "", " -- save FAILED"), sw.ElapsedMilliseconds, JobOpenSaveMs)
     End Sub
 
     ''' <summary>Invoice PDF generation for a seeded invoice — the print/preview path.</summary>
@@ -352,13 +355,13 @@ Public NotInheritable Class StressHarness
         Dim t As New Threading.Thread(
             Sub()
                 Try
-                    ' An exception inside the action is swallowed and completed is still set. A
-                    ' report that throws quickly is therefore recorded as completed with its short
-                    ' elapsed time, not as a miss.
+                    ' An exception inside the action is printed and completed stays False, so a
+                    ' report that throws is recorded as a miss, not as a fast completion.
                     action()
-                Catch
+                    completed = True
+                Catch ex As Exception
+                    Console.WriteLine("  report probe error: " & ex.Message)
                 End Try
-                completed = True
             End Sub)
         ' A background thread lets the process exit even if a wedged report never returns.
         t.IsBackground = True
