@@ -113,12 +113,22 @@ Public NotInheritable Class ThermalReceiptPrinter
                 ' This uses the same 58 threshold as BuildText, so the drawing width matches the
                 ' column count that shaped the text.
                 Dim pageWidthHundredths As Integer = If(widthMm <= 58, 164, 272)
+                Dim cols As Integer = If(widthMm <= 58, 32, 42)
                 ' The whole text is drawn on one page inside a very tall rectangle, so nothing is
                 ' clipped vertically, and HasMorePages False ends the job after that page.
+                ' The font is shrunk from 8pt when a full line of cols characters would not fit
+                ' the drawing width.
                 AddHandler doc.PrintPage, Sub(sender, ev)
-                                              Using f As New Font("Consolas", 8)
-                                                  ev.Graphics.DrawString(text, f, Brushes.Black,
-                                                                         New RectangleF(4, 4, pageWidthHundredths, 100000))
+                                              Using fmt As StringFormat = StringFormat.GenericTypographic
+                                                  Dim size As Single = 8
+                                                  Using probe As New Font("Consolas", 8)
+                                                      Dim needed As Single = ev.Graphics.MeasureString(New String("0"c, cols + 1), probe, PointF.Empty, fmt).Width
+                                                      If needed > pageWidthHundredths Then size = 8 * pageWidthHundredths / needed
+                                                  End Using
+                                                  Using f As New Font("Consolas", size)
+                                                      ev.Graphics.DrawString(text, f, Brushes.Black,
+                                                                             New RectangleF(4, 4, pageWidthHundredths, 100000), fmt)
+                                                  End Using
                                               End Using
                                               ev.HasMorePages = False
                                           End Sub
