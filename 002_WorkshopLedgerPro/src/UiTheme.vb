@@ -82,10 +82,10 @@ Public NotInheritable Class UiTheme
         ' gives StateGreen. An unrecognised or empty state falls back to plain Ink rather than to
         ' a state colour.
         Select Case (If(state, "")).Trim()
-            Case "WorkInProgress", "AwaitingParts" : Return StateAmber
+            Case "AwaitingParts", "AwaitingApproval", "AwaitingInspection" : Return StateAmber
             Case "Completed" : Return StateAmber          ' handed over, still owed — not yet settled
             Case "ReadyForDelivery", "Delivered", "Invoiced", "Closed" : Return StateGreen
-            Case "AwaitingApproval", "AwaitingInspection", "InspectionInProgress", "QualityCheck" : Return StateBlue
+            Case "WorkInProgress", "InspectionInProgress", "QualityCheck" : Return StateBlue
             Case "Cancelled" : Return StateGrey
             Case Else : Return Ink
         End Select
