@@ -100,7 +100,11 @@ Public Class WhatsAppComposer
         For Each kvp In toks
             ' Substitution runs even when a token is unresolved, so the returned body can still
             ' hold a literal placeholder. The caller decides from unresolvedToken whether to send.
-            outBody = outBody.Replace("{" & kvp.Key & "}", kvp.Value)
+            outBody = System.Text.RegularExpressions.Regex.Replace(outBody,
+                "\{" & System.Text.RegularExpressions.Regex.Escape(kvp.Key) & "\}",
+                Function(mm) kvp.Value,
+                System.Text.RegularExpressions.RegexOptions.IgnoreCase Or
+                System.Text.RegularExpressions.RegexOptions.CultureInvariant)
         Next
         Return outBody
     End Function
