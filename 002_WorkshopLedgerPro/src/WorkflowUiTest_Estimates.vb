@@ -254,6 +254,9 @@ Public NotInheritable Class WorkflowUiTest_Estimates
               "RV-6: estimate -> invoice carries the derived VAT (matches the estimate's â‚¦" & estimateVat.ToString("0.##") & ")")
 
         ' ===== EST-007 — the price-book CRUD through the form =====
+        ' The price-book list's row count before the new entry exists, so the soft-delete
+        ' check below can tell the new entry apart from the rows already listed.
+        Dim catalogueBaseline As Integer = CatalogueRowCount(provider, ownerGuard, ownerId, ownerName)
         Dim entry = New frmServiceCatalogueEdit(provider, ownerGuard, ownerId, ownerName, 0L)
         ShowHidden(entry)
         Dim newCatId As Long
@@ -294,7 +297,7 @@ Public NotInheritable Class WorkflowUiTest_Estimates
             ' TestInit runs the list form's load so TestRowCount reflects what the price-book
             ' grid shows.
             catalogueForm.TestInit()
-            Check(catalogueForm.TestRowCount >= 1,
+            Check(catalogueForm.TestRowCount = catalogueBaseline + 1,
                   "EST-007: the deactivated entry is still listed in the price book (soft delete)")
         Finally
             catalogueForm.Close() : catalogueForm.Dispose()
@@ -620,7 +623,7 @@ Public NotInheritable Class WorkflowUiTest_Estimates
                   "A-11: the emailed estimate carries the BUILT PDF (email prompt fires only after the PDF build completes)")
             ' The recipient must equal the address written into the customer row at the top of
             ' this method.
-            Check(sent(0).Recipient = "print@example.com",
+            Check(sent.Count > 0 AndAlso sent(0).Recipient = "print@example.com",
                   "A-11: the estimate email is prefilled to the customer's address")
             ' The normal success path lands in the log ("Channel logged").
             Check(MsgLogCount(provider) = logBefore + 1,
@@ -694,6 +697,18 @@ Public NotInheritable Class WorkflowUiTest_Estimates
         ' PermissionChecker.Load reads role permissions from the database, which is why the
         ' guards are built after the migrations.
         Return New AccessGuard(New FeatureGate(lic), PermissionChecker.Load(provider), role)
+    End Function
+
+    Private Shared Function CatalogueRowCount(provider As IDbProvider, guard As AccessGuard,
+                                              actorId As Long?, actorName As String) As Integer
+        Dim listForm = New frmServiceCatalogue(provider, guard, actorId, actorName)
+        ShowHidden(listForm)
+        Try
+            listForm.TestInit()
+            Return CInt(listForm.TestRowCount)
+        Finally
+            listForm.Close() : listForm.Dispose()
+        End Try
     End Function
 
     Private Shared Function MsgLogCount(provider As IDbProvider) As Integer
