@@ -397,15 +397,18 @@ Public Class frmActivation
             dlg.Filter = "SQLite backup (*.db)|*.db|All files (*.*)|*.*"
             dlg.FileName = "WorkshopLedgerPro-backup.db"
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            ' Stays empty for a plaintext database or when acquiring the key throws, and the
-            ' backup then runs with the empty passphrase.
+            ' Stays empty for a plaintext database. If acquiring the key throws, the error is
+            ' shown and no backup runs.
             Dim passphrase As String = ""
             Try
                 ' The key is fetched only for a database that is not plaintext.
                 If Not EncryptionUpgradeService.IsPlaintextSqlite(_sqlitePath) Then
                     passphrase = Syrara.DataProtection.KeyStore.Acquire(AppPaths.ConfigFolder, True).DatabasePassphrase
                 End If
-            Catch
+            Catch ex As Exception
+                _lblReason.Text = "The backup did not complete."
+                _txtDetail.Text = ex.Message
+                Return
             End Try
             ' Success or failure is reported in the two text areas, and the dialog stays open
             ' either way.
