@@ -133,7 +133,7 @@ Partial Public Class frmCashBook
         t.Columns.Add("In", GetType(String))
         t.Columns.Add("Out", GetType(String))
         t.Columns.Add("Balance", GetType(String))
-        ' Rows are added in Entries order, which keeps grid row index and entry index aligned.
+        ' Rows are added in Entries order, which keeps table row index and entry index aligned.
         For Each en As CashBookEntry In _view.Entries
             t.Rows.Add(UiTheme.FriendlyDateOnly(en.EntryDate), en.Kind, If(en.Reference, ""), en.Method,
                        If(en.AmountIn = 0D, "", Money.Naira(en.AmountIn)),
@@ -194,7 +194,9 @@ Partial Public Class frmCashBook
         ' This returns Nothing before the first reload or when there is no current row. The
         ' bounds check guards against a row index beyond the current Entries.
         If _view Is Nothing OrElse _grid.CurrentRow Is Nothing Then Return Nothing
-        Dim i As Integer = _grid.CurrentRow.Index
+        Dim drv As DataRowView = TryCast(_grid.CurrentRow.DataBoundItem, DataRowView)
+        If drv Is Nothing Then Return Nothing
+        Dim i As Integer = drv.Row.Table.Rows.IndexOf(drv.Row)
         If i < 0 OrElse i >= _view.Entries.Count Then Return Nothing
         Return _view.Entries(i)
     End Function

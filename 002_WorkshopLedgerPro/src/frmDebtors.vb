@@ -110,11 +110,20 @@ Public Class frmDebtors
         End If
     End Sub
 
+    ''' <summary>The _rows index of the current grid row, or -1 when none. The table's own row
+    ''' index is used, since sorting the grid by a column reorders the view but not the table.</summary>
+    Private Function SelectedRowIndex() As Integer
+        If _grid.CurrentRow Is Nothing Then Return -1
+        Dim view = TryCast(_grid.CurrentRow.DataBoundItem, DataRowView)
+        Return If(view Is Nothing, _grid.CurrentRow.Index, view.Row.Table.Rows.IndexOf(view.Row))
+    End Function
+
     Private Sub OnStatement(sender As Object, e As EventArgs)
         ' Returns when nothing is selected or the grid row has no counterpart in _rows.
-        If _grid.CurrentRow Is Nothing OrElse _grid.CurrentRow.Index < 0 OrElse _grid.CurrentRow.Index >= _rows.Count Then Return
+        Dim i As Integer = SelectedRowIndex()
+        If i < 0 OrElse i >= _rows.Count Then Return
         Try
-            Dim path As String = StatementCore(_rows(_grid.CurrentRow.Index).CustomerId)
+            Dim path As String = StatementCore(_rows(i).CustomerId)
             ' UseShellExecute hands the PDF to whatever program Windows has registered for PDF
             ' files.
             Process.Start(New ProcessStartInfo(path) With {.UseShellExecute = True})
@@ -126,10 +135,11 @@ Public Class frmDebtors
     ' UI wrapper: delegates to EmailStatementCore and shows an inline status
     ' message instead of a modal dialog.
     Private Sub OnEmailStatement(sender As Object, e As EventArgs)
-        If _grid.CurrentRow Is Nothing OrElse _grid.CurrentRow.Index < 0 OrElse _grid.CurrentRow.Index >= _rows.Count Then Return
+        Dim i As Integer = SelectedRowIndex()
+        If i < 0 OrElse i >= _rows.Count Then Return
         ' Customer id comes from the selected row; the balance quoted in the email is read from
         ' the same _rows entry.
-        Dim res As SendResult = EmailStatementCore(_rows(_grid.CurrentRow.Index).CustomerId)
+        Dim res As SendResult = EmailStatementCore(_rows(i).CustomerId)
         If _lblFilter IsNot Nothing Then _lblFilter.Text = If(res.Ok, "Statement emailed.", "Email failed: " & res.ErrorDetail)
     End Sub
 
@@ -249,7 +259,7 @@ Public Class frmDebtors
         dt.Columns.Add("Invoices", GetType(Integer))
         dt.Columns.Add("Since", GetType(String))
         For Each d As BillingQueryService.DebtorRow In _rows
-            ' Rows are added in _rows order; the selection handlers rely on this to map a grid
+            ' Rows are added in _rows order; the selection handlers rely on this to map a table row
             ' index to its DebtorRow.
             dt.Rows.Add(d.CustomerName, d.PhoneNumber, Money.Naira(d.Outstanding), d.InvoiceCount, ShortDate(d.OldestInvoiceDate))
         Next
@@ -287,9 +297,10 @@ Public Class frmDebtors
             MessageBox.Show(Me, "You do not have permission to send messages.")
             Return
         End If
-        If _grid.CurrentRow Is Nothing OrElse _grid.CurrentRow.Index < 0 OrElse _grid.CurrentRow.Index >= _rows.Count Then Return
+        Dim i As Integer = SelectedRowIndex()
+        If i < 0 OrElse i >= _rows.Count Then Return
 
-        Dim d As BillingQueryService.DebtorRow = _rows(_grid.CurrentRow.Index)
+        Dim d As BillingQueryService.DebtorRow = _rows(i)
         ' The WhatsApp number is preferred; when it is null or empty the ordinary phone number is
         ' used.
         Dim phone As String = If(String.IsNullOrEmpty(d.WhatsAppNumber), d.PhoneNumber, d.WhatsAppNumber)
