@@ -81,6 +81,7 @@ Partial Public Class frmCashCategories
         _lblInfo = New Label() With {.Location = New Point(340, 54), .Size = New Size(200, 30), .ForeColor = Color.DimGray}
         bottom.Controls.AddRange(New Control() {_txtNew, _btnAdd, _btnRename, _btnToggle, _lblInfo})
         Controls.Add(bottom)
+        gridPanel.BringToFront()
     End Sub
 
     Private Sub frmCashCategories_Load(sender As Object, e As EventArgs) Handles MyBase.Load
