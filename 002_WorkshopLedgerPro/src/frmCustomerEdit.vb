@@ -225,6 +225,7 @@ Public Class frmCustomerEdit
     Private Sub OnToggleActive(sender As Object, e As EventArgs)
         _lblError.Text = ""
         If _current Is Nothing OrElse _customerId = 0 Then Return
+        Dim wasActive As Boolean = _current.IsActive
         Try
             _current.IsActive = Not _current.IsActive
             _repo.Update(_current)
@@ -235,6 +236,7 @@ Public Class frmCustomerEdit
                 "Customer reactivated.",
                 "Customer deactivated — hidden from pickers; existing history is kept.")
         Catch ex As Exception
+            _current.IsActive = wasActive
             _lblError.ForeColor = Color.Firebrick
             _lblError.Text = ex.Message
         End Try
