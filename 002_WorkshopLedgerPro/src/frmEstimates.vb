@@ -136,6 +136,7 @@ Public Class frmEstimates
     End Function
 
     Private Sub OnOpen(sender As Object, e As DataGridViewCellEventArgs)
+        If e.RowIndex < 0 Then Return
         If _grid.CurrentRow Is Nothing Then Return
         Dim idObj = _grid.CurrentRow.Cells("EstimateId").Value
         ' A missing or null id leaves the form unchanged.
