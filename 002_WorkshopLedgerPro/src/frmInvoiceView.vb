@@ -248,8 +248,8 @@ Public Class frmInvoiceView
             Dim q As Decimal = 0D, u As Decimal = 0D
             ' A quantity or unit that fails to parse stays 0. The Amount column is never read; the
             ' totals come only from Qty times Unit.
-            Decimal.TryParse(Convert.ToString(r.Cells("Qty").Value), q)
-            Decimal.TryParse(Convert.ToString(r.Cells("Unit").Value), u)
+            Decimal.TryParse(Convert.ToString(r.Cells("Qty").Value), NumberStyles.Number, CultureInfo.InvariantCulture, q)
+            Decimal.TryParse(Convert.ToString(r.Cells("Unit").Value), NumberStyles.Number, CultureInfo.InvariantCulture, u)
             If q <= 0 Then q = 1D
             sub_ += q * u
         Next
@@ -475,8 +475,8 @@ Public Class frmInvoiceView
             Dim desc = Convert.ToString(r.Cells("Description").Value)
             If String.IsNullOrWhiteSpace(desc) Then Continue For
             Dim q As Decimal = 0D, u As Decimal = 0D
-            Decimal.TryParse(Convert.ToString(r.Cells("Qty").Value), q)
-            Decimal.TryParse(Convert.ToString(r.Cells("Unit").Value), u)
+            Decimal.TryParse(Convert.ToString(r.Cells("Qty").Value), NumberStyles.Number, CultureInfo.InvariantCulture, q)
+            Decimal.TryParse(Convert.ToString(r.Cells("Unit").Value), NumberStyles.Number, CultureInfo.InvariantCulture, u)
             ' A zero or unparseable quantity is saved as 1, matching the displayed total.
             If q <= 0 Then q = 1D
             Dim iid As Long = 0
@@ -495,7 +495,7 @@ Public Class frmInvoiceView
         If lines.Count = 0 Then _lblInfo.Text = If(IsJobInvoice, "Tick at least one line to bill.", "Add at least one line.") : Return False
         Dim disc As Decimal = 0D, vat As Decimal = 0D
         ' VAT is not recomputed here; it is read from the box RecalcTotals last filled.
-        Decimal.TryParse(_txtDiscount.Text.Trim(), disc) : Decimal.TryParse(_txtVat.Text.Trim(), vat)
+        Decimal.TryParse(_txtDiscount.Text.Trim(), disc) : Decimal.TryParse(_txtVat.Text.Trim(), NumberStyles.Number, CultureInfo.InvariantCulture, vat)
         Try
             ' A job card of 0 becomes Nothing. That is how LoadInvoice and EmailInvoiceCore later
             ' recognise a counter sale.
@@ -723,14 +723,14 @@ Public Class frmInvoiceView
     Friend Sub TestSetDiscount(amount As Decimal)
         UiInteractable.Guard(_txtDiscount, "frmInvoiceView.TestSetDiscount", False)
         ' Setting Text raises TextChanged, which runs RecalcTotals just as typing would.
-        _txtDiscount.Text = amount.ToString(CultureInfo.InvariantCulture)
+        _txtDiscount.Text = amount.ToString(CultureInfo.CurrentCulture)
     End Sub
 
     ''' <summary>The VAT figure currently displayed (computed by TaxService).</summary>
     Friend ReadOnly Property TestVatDisplayed As Decimal
         Get
             ' Reads the VAT box as text; unparseable text gives 0.
-            Dim v As Decimal : Decimal.TryParse(_txtVat.Text.Trim(), v) : Return v
+            Dim v As Decimal : Decimal.TryParse(_txtVat.Text.Trim(), NumberStyles.Number, CultureInfo.InvariantCulture, v) : Return v
         End Get
     End Property
 
