@@ -100,6 +100,7 @@ Public Class frmInvoices
     End Sub
 
     Private Sub OnOpen(sender As Object, e As DataGridViewCellEventArgs)
+        If e.RowIndex < 0 Then Return
         If _grid.CurrentRow Is Nothing Then Return
         ' The id is read by column name from the current row, not looked up by row position.
         Dim id As Object = _grid.CurrentRow.Cells("InvoiceId").Value
