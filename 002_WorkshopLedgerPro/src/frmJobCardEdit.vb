@@ -38,6 +38,8 @@ Partial Public Class frmJobCardEdit
     Private _job As JobCard
     Private ReadOnly _segSvc As JobSegmentService
     Private ReadOnly _segRepo As JobSegmentRepository
+    ' Thumbnails handed to _photoImages, kept so they can be disposed on the next rebuild.
+    Private ReadOnly _thumbs As New List(Of Image)()
 
     ''' <summary>
     ''' Passing jobCardId 0 opens the form in create mode. A Nothing guard makes Allowed grant every
@@ -483,12 +485,18 @@ Partial Public Class frmJobCardEdit
         _lvPhotos.BeginUpdate()
         _lvPhotos.Items.Clear()
         _photoImages.Images.Clear()
+        For Each img In _thumbs
+            img.Dispose()
+        Next
+        _thumbs.Clear()
         Dim i = 0
         For Each ph In _photos.ListPhotos(_jobCardId)
             ' The running index string is the image key, and the item below points to the same
             ' key. This pairs each item with its thumbnail; the third photo, for example, uses key
             ' "2".
-            _photoImages.Images.Add(i.ToString(), MakeThumbnail(ph.FilePath))
+            Dim thumb = MakeThumbnail(ph.FilePath)
+            _thumbs.Add(thumb)
+            _photoImages.Images.Add(i.ToString(), thumb)
             Dim itemText = If(String.IsNullOrEmpty(ph.Caption), System.IO.Path.GetFileName(ph.FilePath), ph.Caption)
             _lvPhotos.Items.Add(New ListViewItem(itemText, i.ToString()))
             i += 1
@@ -696,8 +704,8 @@ Partial Public Class frmJobCardEdit
     End Function
 
     ''' <summary>
-    ''' Nothing selects the sentinel. An id that is not among the listed technicians matches
-    ''' nothing, and the current selection is left unchanged.
+    ''' Nothing selects the sentinel. An id that is not among the listed technicians is added as
+    ''' an entry of its own and selected, so saving keeps the stored assignment.
     ''' </summary>
     Private Sub SelectTechnician(technicianId As Long?)
         For i = 0 To _cboTechnician.Items.Count - 1
@@ -709,6 +717,9 @@ Partial Public Class frmJobCardEdit
                 Return
             End If
         Next
+        If technicianId.HasValue Then
+            _cboTechnician.SelectedIndex = _cboTechnician.Items.Add(New TechItem(technicianId.Value, "(inactive technician #" & technicianId.Value.ToString() & ")"))
+        End If
     End Sub
 
     ' --- Test seams ----------------------------------------------------------
