@@ -198,8 +198,12 @@ Partial Public Class frmCashCategories
     ''' path ([VH], NX-1) -- returns the outcome label.</summary>
     Friend Function TestToggleById(id As Long) As String
         UiInteractable.Guard(_btnToggle, "frmCashCategories.TestToggle(press)", False)
-        ' If no grid row has this id, the selection is left as it was.
+        ' If no grid row has this id, nothing is toggled.
         SelectRow(id)
+        If SelectedId() <> id Then
+            _lblInfo.Text = "Select a category first."
+            Return _lblInfo.Text
+        End If
         OnToggle(Nothing, EventArgs.Empty)
         Return _lblInfo.Text
     End Function

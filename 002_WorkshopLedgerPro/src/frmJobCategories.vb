@@ -185,6 +185,10 @@ Public Class frmJobCategories
         ' Active text of whatever row is current.
         UiInteractable.Guard(_btnToggle, "frmJobCategories.TestToggle(press)")
         SelectRow(id)
+        If SelectedId() <> id Then
+            _lblInfo.Text = "Select a category first."
+            Return _lblInfo.Text
+        End If
         OnToggle(Nothing, EventArgs.Empty)
         Return _lblInfo.Text
     End Function
