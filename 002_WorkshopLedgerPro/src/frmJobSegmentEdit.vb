@@ -138,8 +138,13 @@ Public Class frmJobSegmentEdit
             If _segmentId = 0 Then
                 ' Adding passes the technician in the same call and takes the new id from the
                 ' service's return value.
-                SavedSegmentId = _segSvc.AddSegment(_jobCardId, _txtTitle.Text.Trim(), _cboCategory.Text.Trim(),
+                Dim newId = _segSvc.AddSegment(_jobCardId, _txtTitle.Text.Trim(), _cboCategory.Text.Trim(),
                     SelectedTechId(), SelectedTechName(), _txtDescription.Text.Trim(), _actorUserId, _actorName)
+                If _txtNotes.Text.Trim().Length > 0 Then
+                    _segSvc.UpdateDetails(newId, _txtTitle.Text.Trim(), _cboCategory.Text.Trim(),
+                        _txtDescription.Text.Trim(), _txtNotes.Text.Trim(), _actorUserId, _actorName)
+                End If
+                SavedSegmentId = newId
             Else
                 ' Editing makes two service calls, details first and then the technician; an
                 ' exception from either shows in the error label, keeps the dialog open and
