@@ -325,7 +325,7 @@ Partial Public Class frmMain
             New HomeAction("Reports", ChrW(&HE9D9), "Reports.View",
                 Sub() ShowForm(New frmReports(_provider, _guard))),
             New HomeAction("Documentation", ChrW(&HE8A5), "",
-                Sub() ShowModal(New frmDocumentation(Nothing, Nothing)), AlwaysAllowed:=True)
+                Sub() ShowForm(New frmDocumentation(Nothing, Nothing)), AlwaysAllowed:=True)
         }
     End Function
 
@@ -399,6 +399,8 @@ Partial Public Class frmMain
     ''' instead of calling ShowDialog.
     ''' </summary>
     Private _showModal As Func(Of Form, DialogResult)
+    ' The picker menu from the last multi-item rail click; replaced on the next click.
+    Private _groupMenu As ContextMenuStrip
 
     ' Each quick action is on the welcome screen.  Run performs the action;
     ' AlwaysAllowed flags entries (such as Documentation) that never route
@@ -476,7 +478,9 @@ Partial Public Class frmMain
         End If
         ' With several items, each menu entry builds its form only when it is chosen. A group with
         ' no items also lands here and shows an empty menu.
+        If _groupMenu IsNot Nothing Then _groupMenu.Dispose()
         Dim menu As New ContextMenuStrip
+        _groupMenu = menu
         For Each itm In grp.Items
             menu.Items.Add(itm.Label, Nothing, Sub(s, e) ShowForm(itm.Factory(ctx)))
         Next
@@ -527,11 +531,33 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ShowHome()
-        ' Clear detaches the search grid and results bar. The tiles and heading are then re-added
+        ' Clearing detaches and disposes the search grid and results bar. The tiles and heading are then re-added
         ' in the BuildUi order, so the heading docks on top and the tiles fill the space beneath.
-        _content.Controls.Clear()
+        ClearContent()
         _content.Controls.Add(_homeTiles)
         _content.Controls.Add(_lblContent)
+    End Sub
+
+    Private Sub ClearContent()
+        Dim old As New List(Of Control)
+        For Each c As Control In _content.Controls
+            If c IsNot _homeTiles AndAlso c IsNot _lblContent Then old.Add(c)
+        Next
+        _content.Controls.Clear()
+        If old.Count = 0 Then Return
+        Dim disposeOld As Action = Sub()
+                                       For Each x In old
+                                           x.Dispose()
+                                       Next
+                                   End Sub
+        If IsHandleCreated Then BeginInvoke(disposeOld) Else disposeOld()
+    End Sub
+
+    Private Sub DisposeGroupMenu(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        If _groupMenu IsNot Nothing Then
+            _groupMenu.Dispose()
+            _groupMenu = Nothing
+        End If
     End Sub
 
     Private Sub RunSearch()
@@ -542,7 +568,7 @@ Partial Public Class frmMain
 
         ' Results replace the whole content pane, and ShowHome, reached through Close or Escape,
         ' puts the welcome screen back.
-        _content.Controls.Clear()
+        ClearContent()
         Dim grid As New DataGridView With {
             .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
             .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
@@ -582,6 +608,7 @@ Partial Public Class frmMain
         ' For 3 hits on ford, the hint reads 3 result(s) for "ford", with the term wrapped in
         ' double quotes.
         Dim lblHint As New Label With {.Dock = DockStyle.Fill, .Text = "  " & hits.Count & " result(s) for " & Chr(34) & term & Chr(34), .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        AddHandler lblHint.Disposed, Sub(s, e) lblHint.Font.Dispose()
         Dim btnClose As New Button With {.Text = "✕ Close", .Dock = DockStyle.Right, .Width = 90}
         AddHandler btnClose.Click, Sub(s, e)
                                        ShowHome()
