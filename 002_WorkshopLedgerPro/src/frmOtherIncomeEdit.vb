@@ -145,8 +145,8 @@ Public Class frmOtherIncomeEdit
         UiInteractable.Guard(_txtFrom, "frmOtherIncomeEdit.TestRecord(receivedFrom)")
         UiInteractable.Guard(_btnSave, "frmOtherIncomeEdit.TestRecord(press Record)")
         _cboCategory.SelectedItem = category
-        ' Invariant formatting writes 1500.5 as "1500.5", always with a dot.
-        _txtAmount.Text = amount.ToString(CultureInfo.InvariantCulture)
+        ' Current-culture formatting writes 1500.5 with the same decimal separator OnSave parses.
+        _txtAmount.Text = amount.ToString(CultureInfo.CurrentCulture)
         _txtDescription.Text = description
         _cboMethod.SelectedItem = method
         _txtFrom.Text = receivedFrom
