@@ -135,7 +135,7 @@ Public Class frmPartReturn
         UiInteractable.Guard(_cboType, "frmPartReturn.TestReturn(type)", False)
         UiInteractable.Guard(_chkRestock, "frmPartReturn.TestReturn(restock)", False)
         UiInteractable.Guard(_btnReturn, "frmPartReturn.TestReturn(press Return)", False)
-        _txtQty.Text = qty.ToString(Globalization.CultureInfo.InvariantCulture)
+        _txtQty.Text = qty.ToString(Globalization.CultureInfo.CurrentCulture)
         _cboType.SelectedItem = returnType
         _chkRestock.Checked = restock
         OnReturn(Nothing, EventArgs.Empty)
