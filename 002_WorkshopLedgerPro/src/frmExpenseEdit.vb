@@ -107,9 +107,8 @@ Public Class frmExpenseEdit
         UiInteractable.Guard(_btnSave, "frmExpenseEdit.TestRecord(press Save)", False)
         ' Payment method is not set here and keeps what Load selected, "Cash".
         _cboCategory.SelectedItem = category
-        ' Invariant formatting writes 1500.5 as "1500.5", which OnSave then parses with the
-        ' current culture.
-        _txtAmount.Text = amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        ' Current-culture formatting writes the same decimal separator that OnSave parses.
+        _txtAmount.Text = amount.ToString(System.Globalization.CultureInfo.CurrentCulture)
         _txtDescription.Text = description
         _txtPaidTo.Text = paidTo
         ' Calls the handler directly, so the same permission and input checks run as for pressing

@@ -365,8 +365,8 @@ Public Class frmPayments
         UiInteractable.Guard(_cboMethod, "frmPayments.TestTakePayment(method)", False)
         UiInteractable.Guard(_txtRef, "frmPayments.TestTakePayment(reference)", False)
         UiInteractable.Guard(_btnTakePayment, "frmPayments.TestTakePayment(press Take Payment)", False)
-        ' Invariant formatting writes a dot as the decimal separator, for example 1500.5.
-        _txtAmount.Text = amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        ' Current-culture formatting writes the same decimal separator that OnSave parses.
+        _txtAmount.Text = amount.ToString(System.Globalization.CultureInfo.CurrentCulture)
         _cboMethod.SelectedItem = method
         _txtRef.Text = reference
         ' Calls the click handler directly, so the permission and amount checks run just as for a

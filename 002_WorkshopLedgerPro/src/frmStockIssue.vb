@@ -301,7 +301,7 @@ Public Class frmStockIssue
         UiInteractable.Guard(_txtQty, "frmStockIssue.TestAddLine(qty)", False)
         UiInteractable.Guard(_chkCustomer, "frmStockIssue.TestAddLine(customerSupplied)", False)
         UiInteractable.Guard(_btnAdd, "frmStockIssue.TestAddLine(press Add line)", False)
-        _txtQty.Text = qty.ToString(Globalization.CultureInfo.InvariantCulture)
+        _txtQty.Text = qty.ToString(Globalization.CultureInfo.CurrentCulture)
         _chkCustomer.Checked = customerSupplied
         AddLine()
     End Sub

@@ -192,8 +192,8 @@ Public Class frmStockReceive
         _cboSupplier.SelectedIndex = supplierIndex
         Dim itemRepo As New InventoryItemRepository(_provider)
         _pickedItem = itemRepo.GetById(itemId)
-        _txtQty.Text = qty.ToString(Globalization.CultureInfo.InvariantCulture)
-        _txtCost.Text = cost.ToString(Globalization.CultureInfo.InvariantCulture)
+        _txtQty.Text = qty.ToString(Globalization.CultureInfo.CurrentCulture)
+        _txtCost.Text = cost.ToString(Globalization.CultureInfo.CurrentCulture)
         AddLine()
         OnReceive(Nothing, EventArgs.Empty)
     End Sub
