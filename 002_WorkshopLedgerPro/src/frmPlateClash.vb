@@ -58,10 +58,8 @@ Public Class frmPlateClash
         Controls.AddRange(New Control() {_btnTransfer, _btnOpen, _btnCorrect})
 
         ' ESC is the safe path — it corrects the plate, never transfers.
-        Dim cancel As New Button With {.Visible = False}
-        AddHandler cancel.Click, Sub(s, e) Pick(PlateClashChoice.CorrectPlate)
-        Controls.Add(cancel)
-        Me.CancelButton = cancel
+        ' A cancel button must be visible for Escape to press it, so it is the Correct button.
+        Me.CancelButton = _btnCorrect
     End Sub
 
     Private Sub Pick(picked As PlateClashChoice)
