@@ -216,18 +216,22 @@ Public Class frmReports
     ''' friendly line to the info label).
     ''' </summary>
     Private Function EmailSelectedReport() As SendResult
-        ' Unlike RunSelected, these early returns and the permission refusals below leave the info
-        ' label unchanged and report only through the returned SendResult.
-        If _list.SelectedIndex < 0 OrElse _list.SelectedIndex >= _reports.Count Then _
+        ' These early returns and the permission refusals below show their message on the info
+        ' label and also report it through the returned SendResult.
+        If _list.SelectedIndex < 0 OrElse _list.SelectedIndex >= _reports.Count Then
+            _lblInfo.Text = "Select a report first."
             Return SendResult.Failed("Select a report first.")
+        End If
         Dim report = _reports(_list.SelectedIndex)
 
         ' Sending needs both the report's own key and Messaging.Send; either refusal stops before
         ' any PDF is rendered.
         If _guard IsNot Nothing AndAlso Not _guard.CanAccess(report.Key) Then
+            _lblInfo.Text = "You do not have permission for this report (" & report.Key & ")."
             Return SendResult.Failed("You do not have permission for this report (" & report.Key & ").")
         End If
         If _guard IsNot Nothing AndAlso Not _guard.CanAccess("Messaging.Send") Then
+            _lblInfo.Text = "You do not have permission to send messages."
             Return SendResult.Failed("You do not have permission to send messages.")
         End If
         ' The address is trimmed before validation, so stray spaces around a valid address still
