@@ -21,7 +21,7 @@ Public Class frmSettings
     Private _txtPhone As TextBox
     Private _txtLogo As TextBox
     ''' <summary>
-    ''' Parsed as a Decimal on save; text that does not parse is saved as 0.
+    ''' Parsed as a Decimal on save; text that does not parse stops the save with a message.
     ''' </summary>
     Private _txtVatRate As TextBox
     ''' <summary>
@@ -268,8 +268,11 @@ Public Class frmSettings
         End If
         ' Validate numeric inputs before touching the DB.
         Dim vatRate As Decimal
-        ' A failed parse leaves vatRate at 0, and that value is saved without any message.
-        Decimal.TryParse(_txtVatRate.Text.Trim(), vatRate)
+        ' A failed parse shows a message and returns before any store is written.
+        If Not Decimal.TryParse(_txtVatRate.Text.Trim(), vatRate) Then
+            _lblInfo.Text = "Enter a valid VAT rate."
+            Return
+        End If
         Dim days As Integer
         ' For example, "0" or "abc" become 14, while "30" stays 30.
         If Not Integer.TryParse(_txtEstimateValidity.Text.Trim(), days) OrElse days <= 0 Then days = 14
