@@ -168,13 +168,13 @@ Public Class frmSetupWizard
         ' validated and saved, and whether the Recovery step asks for anything.
         _rdoSqlite = New RadioButton() With {
             .Text = "This computer only (SQLite) - recommended",
-            .Location = New Point(0, 10), .Size = New Size(460, 24), .Checked = True}
+            .Location = New Point(0, 30), .Size = New Size(460, 24), .Checked = True}
         _rdoSqlServer = New RadioButton() With {
             .Text = "Networked / multi-computer (SQL Server)",
-            .Location = New Point(0, 42), .Size = New Size(460, 24)}
+            .Location = New Point(0, 62), .Size = New Size(460, 24)}
         p.Controls.AddRange(New Control() {
             New Label() With {.Text = "How will this workshop use WorkshopLedger Pro?",
-                .Location = New Point(0, -20), .Size = New Size(500, 22)},
+                .Location = New Point(0, 0), .Size = New Size(500, 22)},
             _rdoSqlite, _rdoSqlServer})
         Return p
     End Function
@@ -353,7 +353,8 @@ Public Class frmSetupWizard
         End If
         ' Re-enables the box and re-shows the warning, which the SQL Server branch disabled and
         ' hid. This matters when the user goes back and switches to SQLite after visiting this
-        ' step.
+        ' step. A tick left by that branch is cleared, so the user must confirm it here.
+        If Not _chkRecoveryStored.Enabled Then _chkRecoveryStored.Checked = False
         _chkRecoveryStored.Enabled = True
         _lblRecoveryHint.Visible = True
         Try
