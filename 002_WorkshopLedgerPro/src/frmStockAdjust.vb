@@ -174,7 +174,7 @@ Public Class frmStockAdjust
             _lblPickedItem.Text = item.ItemName
         End If
         _cboType.SelectedItem = adjustType
-        _txtChange.Text = change.ToString(Globalization.CultureInfo.InvariantCulture)
+        _txtChange.Text = change.ToString(Globalization.CultureInfo.CurrentCulture)
         _txtReason.Text = reason
         OnApply(Nothing, EventArgs.Empty)
     End Sub
