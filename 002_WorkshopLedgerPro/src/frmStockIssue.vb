@@ -225,6 +225,7 @@ Public Class frmStockIssue
             Dim qty As Decimal
             ' The Qty cell may have been edited in the grid, so it is parsed again here.
             Decimal.TryParse(Convert.ToString(row.Cells("Qty").Value), qty)
+            If qty <= 0 Then _lblInfo.Text = "Quantity must be greater than zero." : Return 0
             issue.Lines.Add(New StockIssueLine With {
                 .InventoryItemId = Convert.ToInt64(id), .Quantity = qty,
                 .IsCustomerSupplied = (Convert.ToString(row.Cells("Cust").Value) = "Yes")})
@@ -241,8 +242,12 @@ Public Class frmStockIssue
             Dim item = itemRepo.GetById(line.InventoryItemId)
             ' A part that is no longer found is left for IssueToJob to handle.
             If item Is Nothing Then Continue For
-            If line.Quantity > item.QuantityOnHand Then
-                ShowStockShortfall(item.ItemName, line.Quantity, item.QuantityOnHand)
+            Dim need As Decimal = 0
+            For Each other In issue.Lines
+                If Not other.IsCustomerSupplied AndAlso other.InventoryItemId = line.InventoryItemId Then need += other.Quantity
+            Next
+            If need > item.QuantityOnHand Then
+                ShowStockShortfall(item.ItemName, need, item.QuantityOnHand)
                 ' Stops at the first short line, so only that part is named even if other lines
                 ' are short too.
                 Return 0
@@ -262,7 +267,7 @@ Public Class frmStockIssue
     End Function
 
     ''' <summary>Asks whether to print the slip and, on Yes, creates and opens
-    ''' the PDF. A failure is shown in _lblInfo.</summary>
+    ''' the PDF. A failure is shown in _lblInfo and in a message box.</summary>
     Private Sub OfferSlip(issueId As Long)
         ' Runs only after the issue has posted, so declining or a slip failure leaves the issue in
         ' place.
@@ -280,6 +285,7 @@ Public Class frmStockIssue
                 Process.Start(New ProcessStartInfo(path) With {.UseShellExecute = True})
             Catch ex As Exception
                 _lblInfo.Text = "Could not create or open the issue slip: " & ex.Message
+                MessageBox.Show(Me, _lblInfo.Text, "Issue slip", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End Try
         End If
     End Sub
