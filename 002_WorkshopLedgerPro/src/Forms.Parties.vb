@@ -258,7 +258,7 @@ Public Class frmCustomers : Inherits ThemedForm
             .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
             .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         ' Double-clicking a row opens the same editor as the Open button.
-        AddHandler _grid.CellDoubleClick, Sub(s, e) OpenSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then OpenSelected()
         body.Controls.Add(_grid)
         Controls.Add(body)
 
@@ -542,7 +542,7 @@ Public Class frmTechnicians : Inherits ThemedForm
         ClientSize = New Size(680, 460) : Font = UiTheme.BaseFont
         Dim body = New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(0, 8, 0, 0)}
         _grid = New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
-        AddHandler _grid.CellDoubleClick, Sub(s, e) EditSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then EditSelected()
         body.Controls.Add(_grid) : Controls.Add(body)
         Dim top As New Panel With {.Dock = DockStyle.Top, .Height = 44}
         Dim add = New Button With {.Text = "Add", .Location = New Point(8, 8), .Size = New Size(90, 30)}

@@ -45,7 +45,7 @@ Public Class frmInventory
             .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         }
         ' Double-clicking any cell edits that row, the same as the Edit button.
-        AddHandler _grid.CellDoubleClick, Sub(s, e) EditSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then EditSelected()
         content.Controls.Add(_grid)
         Me.Controls.Add(content)
 

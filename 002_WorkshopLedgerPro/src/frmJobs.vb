@@ -50,7 +50,7 @@ Public Class frmJobs
             .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
             .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
             .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
-        AddHandler _grid.CellDoubleClick, Sub(s, e) OpenSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then OpenSelected()
         ' Theme: colour the Status cell by job status.
         AddHandler _grid.CellFormatting,
             Sub(s, e)

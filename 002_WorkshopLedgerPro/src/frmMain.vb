@@ -589,7 +589,7 @@ Partial Public Class frmMain
         ' set.
         If grid.Columns.Contains("CustomerId") Then grid.Columns("CustomerId").Visible = False
         AddHandler grid.CellDoubleClick, Sub(s, e)
-                                             If grid.CurrentRow Is Nothing Then Return
+                                             If e.RowIndex < 0 OrElse grid.CurrentRow Is Nothing Then Return
                                              Dim cidObj = grid.CurrentRow.Cells("CustomerId").Value
                                              ' Rows without a customer ID, which are stored as
                                              ' DBNull, are ignored, so only customer-linked hits

@@ -52,7 +52,7 @@ Public Class frmPartPicker
                                        .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         ' Double-click, Enter in the grid, the Select button and Enter in the search box all go
         ' through PickCurrent, so the rule for what counts as a valid pick lives in one place.
-        AddHandler _grid.CellDoubleClick, Sub() PickCurrent()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then PickCurrent()
         AddHandler _grid.KeyDown, Sub(s As Object, ev As KeyEventArgs)
                                       If ev.KeyCode = Keys.Enter Then
                                           ' Marks the key as handled, so Enter only triggers the

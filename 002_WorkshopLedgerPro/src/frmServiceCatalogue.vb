@@ -33,7 +33,7 @@ Public Class frmServiceCatalogue
             .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
         ' Double-clicking any cell runs the Edit button's handler, which acts on the current
         ' row.
-        AddHandler _grid.CellDoubleClick, Sub(s, e) OnEdit(Nothing, EventArgs.Empty)
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then OnEdit(Nothing, EventArgs.Empty)
         ' Keeps the toggle button's caption in step with the Active value of whichever row
         ' becomes current.
         AddHandler _grid.SelectionChanged, AddressOf SyncToggleCaption

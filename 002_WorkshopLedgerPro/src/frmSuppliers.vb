@@ -33,7 +33,7 @@ Public Class frmSuppliers
             .RowHeadersVisible = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
             .MultiSelect = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         }
-        AddHandler _grid.CellDoubleClick, Sub(s, e) EditSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then EditSelected()
         content.Controls.Add(_grid)
         ' The header added later docks at the top first, and this panel, added first, fills the
         ' space below it.

@@ -55,7 +55,7 @@ Public Class frmUsers
         }
         ' Double-click goes through EditSelected, so with no current row it does nothing
         ' instead of opening the Add dialog.
-        AddHandler _grid.CellDoubleClick, Sub(s, e) EditSelected()
+        AddHandler _grid.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then EditSelected()
         center.Controls.Add(_grid)
         Controls.Add(center)
 
