@@ -22,7 +22,7 @@ Partial Public Class frmCashBook
     Private ReadOnly _actorName As String
 
     ''' <summary>
-    ''' The last view built by Refresh2, replaced on every reload. Grid row i is built from
+    ''' The last view built by RefreshList, replaced on every reload. Grid row i is built from
     ''' Entries(i), and SelectedEntry relies on that match.
     ''' </summary>
     Private _view As CashBookView
@@ -65,7 +65,7 @@ Partial Public Class frmCashBook
         _dtTo = New DateTimePicker() With {.Location = New Point(216, 11), .Width = 124,
             .Format = DateTimePickerFormat.Short}
         _btnRefresh = New Button() With {.Text = "Show", .Location = New Point(350, 9), .Size = New Size(80, 30)}
-        AddHandler _btnRefresh.Click, Sub(s, e) Refresh2()
+        AddHandler _btnRefresh.Click, Sub(s, e) RefreshList()
         ' -- Record actions ------------------------------------------------
         _btnIncome = New Button() With {.Text = "Record income", .Location = New Point(444, 9), .Size = New Size(140, 30)}
         AddHandler _btnIncome.Click, AddressOf OnRecordIncome
@@ -108,10 +108,10 @@ Partial Public Class frmCashBook
         _btnIncome.Enabled = (_guard Is Nothing OrElse _guard.CanAccess("OtherIncome.Record"))
         _btnExpense.Enabled = (_guard Is Nothing OrElse _guard.CanAccess("Expenses.Record"))
         _btnCategories.Enabled = (_guard Is Nothing OrElse _guard.CanAccess("CashBook.ManageCategories"))
-        Refresh2()
+        RefreshList()
     End Sub
 
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         Dim fromIso As String = Nothing
         Dim toIso As String = Nothing
         ' Taking .Date drops the pickers' time of day. The local From/To days are then turned
@@ -164,7 +164,7 @@ Partial Public Class frmCashBook
     Private Sub OnRecordIncome(sender As Object, e As EventArgs)
         Using dlg As New frmOtherIncomeEdit(_provider, _guard, _actorUserId, _actorName)
             ' Only an OK result reloads, so a cancelled dialog leaves the grid as it was.
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 
@@ -174,13 +174,13 @@ Partial Public Class frmCashBook
         End Using
         ' The reload runs whatever the dialog returned, because renames or deactivations made
         ' there do not report back through a result.
-        Refresh2()
+        RefreshList()
     End Sub
 
     Private Sub OnRecordExpense(sender As Object, e As EventArgs)
         Dim dlg As New frmExpenseEdit(_provider, _guard, _actorUserId, _actorName, Nothing)
         Try
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         Finally
             ' The Finally block disposes the dialog even if ShowDialog throws, which is the
             ' same lifetime a Using block gives.
@@ -247,7 +247,7 @@ Partial Public Class frmCashBook
         End Try
         ' The reload runs after both success and failure, so the grid always reflects what the
         ' database now holds.
-        Refresh2()
+        RefreshList()
     End Sub
 
     Private Sub OnOpenInvoice(sender As Object, e As EventArgs)
@@ -268,7 +268,7 @@ Partial Public Class frmCashBook
         End Using
         ' The reload follows the invoice screen, because payments can be changed or voided
         ' there.
-        Refresh2()
+        RefreshList()
     End Sub
 
 #Region "Test hooks (internal -- reached via InternalsVisibleTo)"
@@ -320,7 +320,7 @@ Partial Public Class frmCashBook
         _dtFrom.Value = fromDate
         _dtTo.Value = toDate
         ' The test sets both pickers and then reloads, just as pressing Show does.
-        Refresh2()
+        RefreshList()
     End Sub
 
     Friend ReadOnly Property TestRowCount As Integer

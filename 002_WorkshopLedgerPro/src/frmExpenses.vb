@@ -15,7 +15,7 @@ Public Class frmExpenses
     Private _grid As DataGridView
     Private _lblInfo As Label
     ''' <summary>
-    ''' Holds the list read by the last Refresh2; TestRecordCount counts this rather than the
+    ''' Holds the list read by the last RefreshList; TestRecordCount counts this rather than the
     ''' grid.
     ''' </summary>
     Private _rows As List(Of Expense)
@@ -69,10 +69,10 @@ Public Class frmExpenses
     End Sub
 
     Private Sub frmExpenses_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Refresh2()
+        RefreshList()
     End Sub
 
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         Dim repo As New ExpenseRepository(_provider)
         ' F-026c: per-job view shows only that job's non-void expenses; the
         ' shop-wide view keeps the 500-row cap.
@@ -113,7 +113,7 @@ Public Class frmExpenses
             ' Only an OK result reloads the list; cancelling leaves the cleared label blank.
             If f.ShowDialog(Me) = DialogResult.OK Then
                 _lblInfo.Text = "Expense recorded."
-                Refresh2()
+                RefreshList()
             End If
         End Using
     End Sub
@@ -152,7 +152,7 @@ Public Class frmExpenses
             ' On success the list reloads before the message is set. Any exception from the
             ' service or the reload is caught, and its message replaces the label text.
             svc.Void(expenseId, reason, _actorUserId, _actorName)
-            Refresh2()
+            RefreshList()
             _lblInfo.Text = "Expense voided (any job WIP is reversed)."
         Catch ex As Exception
             _lblInfo.Text = ex.Message

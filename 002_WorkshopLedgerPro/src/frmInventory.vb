@@ -69,7 +69,7 @@ Public Class frmInventory
         _txtSearch = New TextBox With {.Location = New Point(70, 8), .Width = 300}
         ' Every keystroke re-runs the query and rebuilds the grid. Clearing the box returns to the
         ' full active list.
-        AddHandler _txtSearch.TextChanged, Sub(s, e) Refresh2()
+        AddHandler _txtSearch.TextChanged, Sub(s, e) RefreshList()
         searchBar.Controls.Add(_txtSearch)
         ' Docked controls are laid out starting with the last one added. So the search bar takes
         ' the very top, the header sits below it, and the grid panel added first fills what is
@@ -78,10 +78,10 @@ Public Class frmInventory
     End Sub
 
     Private Sub frmInventory_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Refresh2()
+        RefreshList()
     End Sub
 
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         ' A missing search box counts as an empty query.
         Dim q As String = If(_txtSearch Is Nothing, "", _txtSearch.Text.Trim())
         ' A non-empty query returns at most 500 matches; an empty one loads all active items.
@@ -112,7 +112,7 @@ Public Class frmInventory
     Private Sub NewItem()
         ' Id 0 opens the editor in new-item mode.
         Using dlg = New frmInventoryItemEdit(_provider, _guard, 0, _actorUserId, _actorName)
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 
@@ -127,7 +127,7 @@ Public Class frmInventory
         If index < 0 OrElse index >= _items.Count Then Return
         Dim id As Long = _items(index).InventoryItemId
         Using dlg = New frmInventoryItemEdit(_provider, _guard, id, _actorUserId, _actorName)
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 

@@ -77,10 +77,10 @@ Public Class frmJobParts
 
     Private Sub frmJobParts_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The Load event and TestInit both reach the same refresh.
-        Refresh2()
+        RefreshList()
     End Sub
 
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         ' The repository rows are copied into a separate display table rather than bound
         ' directly, so the quantities can appear as trimmed text.
         Dim dt = (New StockRepository(_provider)).IssuedLinesByJob(_jobCardId)
@@ -129,7 +129,7 @@ Public Class frmJobParts
             If f.ShowDialog(Me) = DialogResult.OK Then
                 _lblInfo.Text = "Parts issued."
                 ' Reloading after OK refreshes both the lines and the WIP figure.
-                Refresh2()
+                RefreshList()
             End If
         End Using
     End Sub
@@ -147,7 +147,7 @@ Public Class frmJobParts
         Using f As New frmPartReturn(_provider, _guard, lineId, _jobCardId, _actorUserId, _actorName)
             If f.ShowDialog(Me) = DialogResult.OK Then
                 _lblInfo.Text = "Part returned."
-                Refresh2()
+                RefreshList()
             End If
         End Using
     End Sub

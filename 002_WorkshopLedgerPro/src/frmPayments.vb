@@ -42,7 +42,7 @@ Public Class frmPayments
     Private _lblInfo As Label
 
     ''' <summary>
-    ''' Payments of the invoice as last read by Refresh2. It is Nothing until the first refresh, and
+    ''' Payments of the invoice as last read by RefreshList. It is Nothing until the first refresh, and
     ''' TestPaymentCount reports that as zero.
     ''' </summary>
     Private _rows As List(Of Payment)
@@ -167,15 +167,15 @@ Public Class frmPayments
         Dim w As Integer = If(Startup.Config IsNot Nothing, Startup.Config.ReceiptWidthMm, 80)
         _rdo58.Checked = (w <= 58)
         _rdo80.Checked = Not _rdo58.Checked
-        ' Refresh2 fills the totals and grid and needs the controls built in the constructor.
-        Refresh2()
+        ' RefreshList fills the totals and grid and needs the controls built in the constructor.
+        RefreshList()
     End Sub
 
     ''' <summary>
     ''' Rereads the invoice and its payments from the database. It runs after Load, after a saved
     ''' payment and after a void.
     ''' </summary>
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         Dim inv = New InvoiceRepository(_provider).GetById(_invoiceId)
         ' When the invoice is missing, only the totals label changes; the grid and _rows keep what
         ' they held.
@@ -244,7 +244,7 @@ Public Class frmPayments
             ' Only the amount is cleared; the method and reference keep their values for the next
             ' entry.
             _txtAmount.Clear()
-            Refresh2()
+            RefreshList()
             ' Dispatch runs after the refresh, so the grid already lists the new payment. The
             ' dispatch message is appended after "Payment recorded. ".
             DispatchReceipt(SavedPaymentId, "Payment recorded. ")
@@ -316,7 +316,7 @@ Public Class frmPayments
             Call New PaymentService(_provider).VoidPayment(paymentId, reason, _actorUserId, _actorName)
             ' Refreshes after the void, so the totals and the VOID status are reread from the
             ' database.
-            Refresh2()
+            RefreshList()
             _lblInfo.Text = "Payment voided; the balance is re-derived."
         Catch ex As Exception
             _lblInfo.Text = ex.Message

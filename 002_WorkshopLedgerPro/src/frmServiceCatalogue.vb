@@ -60,14 +60,14 @@ Public Class frmServiceCatalogue
     End Sub
 
     Private Sub frmServiceCatalogue_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Refresh2()
+        RefreshList()
     End Sub
 
     ''' <summary>
     ''' Reloads every entry from GetAll into a fresh DataTable and rebinds the grid; it runs on
     ''' load and after each successful add, edit or toggle.
     ''' </summary>
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         Dim dt = New DataTable()
         ' Id is kept as a column that is hidden below, so SelectedId can read it back from the
         ' current row.
@@ -97,7 +97,7 @@ Public Class frmServiceCatalogue
     Private Function SelectedIsActive() As Boolean
         If _grid.CurrentRow Is Nothing Then Return False
         ' Compares the displayed "Yes" text ordinally, so both the caption and the choice
-        ' between Deactivate and Reactivate depend on the exact wording written in Refresh2.
+        ' between Deactivate and Reactivate depend on the exact wording written in RefreshList.
         Return String.Equals(Convert.ToString(_grid.CurrentRow.Cells("Active").Value), "Yes", StringComparison.Ordinal)
     End Function
 
@@ -109,7 +109,7 @@ Public Class frmServiceCatalogue
         ' Passes 0 where OnEdit passes the selected id; the grid reloads only when the dialog
         ' returns OK.
         Using f = New frmServiceCatalogueEdit(_provider, _guard, _actorUserId, _actorName, 0)
-            If f.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If f.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 
@@ -117,7 +117,7 @@ Public Class frmServiceCatalogue
         Dim id = SelectedId()
         If id = 0 Then _lblInfo.Text = "Select an entry to edit." : Return
         Using f = New frmServiceCatalogueEdit(_provider, _guard, _actorUserId, _actorName, id)
-            If f.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If f.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 
@@ -138,7 +138,7 @@ Public Class frmServiceCatalogue
             End If
             ' Reloading re-reads the changed entry and resets the caption; on an exception the
             ' grid is left as it was and the message shows in the footer.
-            Refresh2()
+            RefreshList()
         Catch ex As Exception
             _lblInfo.Text = ex.Message
         End Try

@@ -51,10 +51,10 @@ Public Class frmSuppliers
     End Sub
 
     Private Sub frmSuppliers_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Refresh2()
+        RefreshList()
     End Sub
 
-    Private Sub Refresh2()
+    Private Sub RefreshList()
         ' The list is reloaded from the database each time, so changes made in the editor appear
         ' after it closes.
         _rows = (New SupplierRepository(_provider)).GetActive()
@@ -72,7 +72,7 @@ Public Class frmSuppliers
     Private Sub NewSupplier()
         ' Id 0 opens the editor in new-supplier mode.
         Using dlg = New frmSupplierEdit(_provider, _guard, 0)
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 
@@ -86,7 +86,7 @@ Public Class frmSuppliers
         If index < 0 OrElse index >= _rows.Count Then Return
         Dim id As Long = _rows(index).SupplierId
         Using dlg = New frmSupplierEdit(_provider, _guard, id)
-            If dlg.ShowDialog(Me) = DialogResult.OK Then Refresh2()
+            If dlg.ShowDialog(Me) = DialogResult.OK Then RefreshList()
         End Using
     End Sub
 End Class
