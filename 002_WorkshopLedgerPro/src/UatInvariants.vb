@@ -110,7 +110,7 @@ Public NotInheritable Class UatInvariants
             "INNER JOIN tblStockIssues i ON i.StockIssueId = l.StockIssueId")
 
         ' Builds the union of jobs that have a stored balance, an expense or an issue. Any
-        ' source missing for a job contributes zero through Get0.
+        ' source missing for a job contributes zero through ValueOrZero.
         Dim jobs As New HashSet(Of Long)
         For Each k In stored.Keys : jobs.Add(k) : Next
         For Each k In expenses.Keys : jobs.Add(k) : Next
@@ -119,9 +119,9 @@ Public NotInheritable Class UatInvariants
         Dim mismatches = 0
         Dim firstBad As Long = 0
         For Each jobId In jobs
-            Dim storedBal = Get0(stored, jobId)
-            Dim recomputed = Get0(expenses, jobId) + Get0(issues, jobId) - Get0(returns, jobId) +
-                             Get0(relief, jobId) + Get0(writeOff, jobId)
+            Dim storedBal = ValueOrZero(stored, jobId)
+            Dim recomputed = ValueOrZero(expenses, jobId) + ValueOrZero(issues, jobId) - ValueOrZero(returns, jobId) +
+                             ValueOrZero(relief, jobId) + ValueOrZero(writeOff, jobId)
             ' Both sides are rounded to four places before comparing. Example: expenses 100,
             ' issues 60, returns 10, relief 0 and write-off 0 recompute to 150, so a stored
             ' 150 passes and a stored 140 fails.
@@ -141,7 +141,7 @@ Public NotInheritable Class UatInvariants
     ' --- Invoice AmountPaid coherence + status re-derivation ----------------------
     Private Function CheckInvoicePayments() As InvariantResult
         ' Sums non-void payments per invoice. An invoice with no payments resolves to zero
-        ' through Get0.
+        ' through ValueOrZero.
         Dim paid = SumAmount("SELECT InvoiceId, Amount FROM tblPayments WHERE IsVoided = 0")
         ' Every invoice is read, Void ones included, so each stored AmountPaid is reconciled.
         Dim invoices = _db.ExecuteQuery("SELECT InvoiceId, AmountPaid, TotalAmount, InvoiceStatus FROM tblInvoices")
@@ -155,7 +155,7 @@ Public NotInheritable Class UatInvariants
             Dim amountPaid = Convert.ToDecimal(r("AmountPaid"))
             Dim total = Convert.ToDecimal(r("TotalAmount"))
             Dim status = Convert.ToString(r("InvoiceStatus"))
-            Dim sumPaid = Get0(paid, invoiceId)
+            Dim sumPaid = ValueOrZero(paid, invoiceId)
 
             ' Example: payments of 40 and 60 where the 60 is voided sum to 40. A stored
             ' AmountPaid of 100 is then a paid mismatch.
@@ -213,7 +213,7 @@ Public NotInheritable Class UatInvariants
             Dim onHand = Convert.ToDecimal(r("QuantityOnHand"))
             ' Example: received 20, issued 8, restocked 1 and adjusted −2 give an expected 11
             ' on hand.
-            Dim expected = Get0(received, itemId) - Get0(issued, itemId) + Get0(restocked, itemId) + Get0(adjusted, itemId)
+            Dim expected = ValueOrZero(received, itemId) - ValueOrZero(issued, itemId) + ValueOrZero(restocked, itemId) + ValueOrZero(adjusted, itemId)
             If Math.Round(onHand, 4) <> Math.Round(expected, 4) Then
                 mismatches += 1
                 If firstBad = 0 Then firstBad = itemId
@@ -464,7 +464,7 @@ Public NotInheritable Class UatInvariants
     ''' Returns zero for an absent key, so a source with no rows for a job or item contributes
     ''' nothing to a recompute.
     ''' </summary>
-    Private Shared Function Get0(map As Dictionary(Of Long, Decimal), key As Long) As Decimal
+    Private Shared Function ValueOrZero(map As Dictionary(Of Long, Decimal), key As Long) As Decimal
         Dim value As Decimal = 0D
         map.TryGetValue(key, value)
         Return value
