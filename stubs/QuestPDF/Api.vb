@@ -1,6 +1,6 @@
 ' Stand-in for the QuestPDF library (not QuestPDF's code). It was written from the calls that
-' WorkshopLedger Pro makes (see shared/GAPS.md section 2) and offers only those members. This file
-' holds the public surface; Engine.vb lays pages out and Render.vb draws them to PDF and PNG.
+' WorkshopLedger Pro makes and offers only those members. This file holds the public surface;
+' Engine.vb lays pages out and Render.vb draws them to PDF and PNG.
 Imports System.Collections.Generic
 Imports System.Runtime.CompilerServices
 Imports QuestPDF.Engine
