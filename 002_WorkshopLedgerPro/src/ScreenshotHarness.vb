@@ -167,7 +167,7 @@ Public NotInheritable Class ScreenshotHarness
                                          ByVal ctx As ShellNavContext) As List(Of Shot)
         Dim shots As New List(Of Shot)
         ' The shell is captured first and is always present, because it needs no record id.
-        shots.Add(New Shot("Shell — home", Function() CType(New frmMain(user, guard, provider, Nothing, Nothing), Form), "shell"))
+        shots.Add(New Shot("Shell — home", Function() New frmMain(user, guard, provider, Nothing, Nothing), "shell"))
 
         ' Every leaf nav page, in the same group order the shell tree uses.
         For Each g As ShellNavGroup In ShellNavigation.Groups()
@@ -211,65 +211,65 @@ Public NotInheritable Class ScreenshotHarness
 
         ' Each dialog's present flag is its record id > 0, which is how a gap in the data becomes
         ' a "(skip, no record)" line.
-        AddDialog(shots, custId > 0, "Dialog — Customer edit", Function() CType(New frmCustomerEdit(provider, custId, Nothing, Nothing), Form))
-        AddDialog(shots, vehId > 0, "Dialog — Vehicle edit", Function() CType(New frmVehicleEdit(provider, custOfVeh, vehId, Nothing, Nothing), Form))
-        AddDialog(shots, vehId > 0, "Dialog — Vehicle service history", Function() CType(New frmVehicleHistory(provider, vehId, Nothing, Nothing, Nothing), Form))
+        AddDialog(shots, custId > 0, "Dialog — Customer edit", Function() New frmCustomerEdit(provider, custId, Nothing, Nothing))
+        AddDialog(shots, vehId > 0, "Dialog — Vehicle edit", Function() New frmVehicleEdit(provider, custOfVeh, vehId, Nothing, Nothing))
+        AddDialog(shots, vehId > 0, "Dialog — Vehicle service history", Function() New frmVehicleHistory(provider, vehId, Nothing, Nothing, Nothing))
         ' Segment id 0 opens the segment dialog for a new segment on an existing job.
-        AddDialog(shots, jobId > 0, "Dialog — Job segment (new)", Function() CType(New frmJobSegmentEdit(provider, jobId, 0, uid, uname), Form))
+        AddDialog(shots, jobId > 0, "Dialog — Job segment (new)", Function() New frmJobSegmentEdit(provider, jobId, 0, uid, uname))
         ' A surface passed True needs no stored record and is always captured.
-        AddDialog(shots, True, "Dialog — Price-book entry", Function() CType(New frmServiceCatalogueEdit(provider, guard, uid, uname, 0), Form))
+        AddDialog(shots, True, "Dialog — Price-book entry", Function() New frmServiceCatalogueEdit(provider, guard, uid, uname, 0))
         ' All values here are fixed literals, so this dialog reads nothing from the database.
-        AddDialog(shots, True, "Dialog — Recovery Key (reprint)", Function() CType(New frmRecoveryKey("K7MP-4Q2R-9XVW-8H3N-BCDF-A5", "UAT Workshop", False), Form))
+        AddDialog(shots, True, "Dialog — Recovery Key (reprint)", Function() New frmRecoveryKey("K7MP-4Q2R-9XVW-8H3N-BCDF-A5", "UAT Workshop", False))
 
         ' Job card edit.
-        AddDialog(shots, jobId > 0, "Dialog — Job card edit", Function() CType(New frmJobCardEdit(provider, user, jobId, custFromInv, vehFromJob, guard), Form))
+        AddDialog(shots, jobId > 0, "Dialog — Job card edit", Function() New frmJobCardEdit(provider, user, jobId, custFromInv, vehFromJob, guard))
         ' The estimate form is given a job id here; the later "Estimate" entry gives it an
         ' estimate id plus a trailing True.
-        AddDialog(shots, jobId > 0, "Dialog — Estimate (new)", Function() CType(New frmEstimateEdit(provider, guard, jobId, uid, uname), Form))
+        AddDialog(shots, jobId > 0, "Dialog — Estimate (new)", Function() New frmEstimateEdit(provider, guard, jobId, uid, uname))
 
         ' Billing.
-        AddDialog(shots, estId > 0, "Dialog — Estimate", Function() CType(New frmEstimateEdit(provider, guard, estId, uid, uname, True), Form))
+        AddDialog(shots, estId > 0, "Dialog — Estimate", Function() New frmEstimateEdit(provider, guard, estId, uid, uname, True))
         ' Both invoice dialogs use frmInvoiceView through different constructors: one takes an
         ' invoice id, the other a job id and its customer.
-        AddDialog(shots, invId > 0, "Dialog — Invoice view", Function() CType(New frmInvoiceView(provider, guard, invId, uid, uname), Form))
-        AddDialog(shots, jobId > 0, "Dialog — Invoice from job", Function() CType(New frmInvoiceView(provider, guard, jobId, custFromInv, uid, uname), Form))
+        AddDialog(shots, invId > 0, "Dialog — Invoice view", Function() New frmInvoiceView(provider, guard, invId, uid, uname))
+        AddDialog(shots, jobId > 0, "Dialog — Invoice from job", Function() New frmInvoiceView(provider, guard, jobId, custFromInv, uid, uname))
         ' The payment dialog is gated only on an invoice existing.
-        AddDialog(shots, invId > 0, "Dialog — Take payment", Function() CType(New frmPayments(provider, guard, invId, uid, uname, False), Form))
+        AddDialog(shots, invId > 0, "Dialog — Take payment", Function() New frmPayments(provider, guard, invId, uid, uname, False))
 
         ' Cash counter / ledgers.
-        AddDialog(shots, True, "Dialog — Expense edit", Function() CType(New frmExpenseEdit(provider, guard, uid, uname, If(jobId > 0, New Nullable(Of Long)(jobId), Nothing)), Form))
+        AddDialog(shots, True, "Dialog — Expense edit", Function() New frmExpenseEdit(provider, guard, uid, uname, If(jobId > 0, New Nullable(Of Long)(jobId), Nothing)))
         ' The ledger dialogs need no record and are always present.
-        AddDialog(shots, True, "Dialog — Record income", Function() CType(New frmOtherIncomeEdit(provider, guard, uid, uname), Form))
-        AddDialog(shots, True, "Dialog — Cash categories", Function() CType(New frmCashCategories(provider, guard, uid, uname), Form))
+        AddDialog(shots, True, "Dialog — Record income", Function() New frmOtherIncomeEdit(provider, guard, uid, uname))
+        AddDialog(shots, True, "Dialog — Cash categories", Function() New frmCashCategories(provider, guard, uid, uname))
 
         ' Admin.
-        AddDialog(shots, True, "Dialog — Email settings", Function() CType(New frmEmailSettings(provider, guard, uid, uname), Form))
+        AddDialog(shots, True, "Dialog — Email settings", Function() New frmEmailSettings(provider, guard, uid, uname))
         ' The inventory dialog opens on the lowest active item.
-        AddDialog(shots, itemId > 0, "Dialog — Inventory item edit", Function() CType(New frmInventoryItemEdit(provider, guard, itemId, Nothing, Nothing), Form))
-        AddDialog(shots, supplierId > 0, "Dialog — Supplier edit", Function() CType(New frmSupplierEdit(provider, guard, supplierId), Form))
-        AddDialog(shots, techId > 0, "Dialog — Technician edit", Function() CType(New frmTechnicianEdit(provider, techId), Form))
+        AddDialog(shots, itemId > 0, "Dialog — Inventory item edit", Function() New frmInventoryItemEdit(provider, guard, itemId, Nothing, Nothing))
+        AddDialog(shots, supplierId > 0, "Dialog — Supplier edit", Function() New frmSupplierEdit(provider, guard, supplierId))
+        AddDialog(shots, techId > 0, "Dialog — Technician edit", Function() New frmTechnicianEdit(provider, techId))
         ' User id 0 opens the user dialog in add mode; the following two entries open the lowest
         ' existing user.
-        AddDialog(shots, True, "Dialog — User add", Function() CType(New frmUserEdit(provider, guard, uid, uname, 0), Form))
-        AddDialog(shots, otherUserId > 0, "Dialog — User edit", Function() CType(New frmUserEdit(provider, guard, uid, uname, otherUserId), Form))
-        AddDialog(shots, otherUserId > 0, "Dialog — Reset password", Function() CType(New frmUserResetPassword(provider, guard, uid, uname, otherUserId), Form))
+        AddDialog(shots, True, "Dialog — User add", Function() New frmUserEdit(provider, guard, uid, uname, 0))
+        AddDialog(shots, otherUserId > 0, "Dialog — User edit", Function() New frmUserEdit(provider, guard, uid, uname, otherUserId))
+        AddDialog(shots, otherUserId > 0, "Dialog — Reset password", Function() New frmUserResetPassword(provider, guard, uid, uname, otherUserId))
 
         ' Stock.
-        AddDialog(shots, jobOfIssue > 0, "Dialog — Stock issue to job", Function() CType(New frmStockIssue(provider, guard, jobOfIssue, uid, uname), Form))
+        AddDialog(shots, jobOfIssue > 0, "Dialog — Stock issue to job", Function() New frmStockIssue(provider, guard, jobOfIssue, uid, uname))
         ' Both stock dialogs open on the job found through the lowest issue line.
-        AddDialog(shots, jobOfIssue > 0, "Dialog — Parts on job", Function() CType(New frmJobParts(provider, guard, jobOfIssue, uid, uname), Form))
+        AddDialog(shots, jobOfIssue > 0, "Dialog — Parts on job", Function() New frmJobParts(provider, guard, jobOfIssue, uid, uname))
         ' The part-return dialog is gated on the issue line, and also passes that line's job.
-        AddDialog(shots, issueLineId > 0, "Dialog — Part return", Function() CType(New frmPartReturn(provider, guard, issueLineId, jobOfIssue, uid, uname), Form))
+        AddDialog(shots, issueLineId > 0, "Dialog — Part return", Function() New frmPartReturn(provider, guard, issueLineId, jobOfIssue, uid, uname))
 
         ' Licence life-cycle dialogs + the startup gate.
         AddDialog(shots, True, "Dialog — Deactivate licence (single PC)",
-            Function() CType(New frmDeactivateLicence(SpecimenLicence(), ShotLicenceStore(),
-                frmDeactivateLicence.DeactivationMode.ConfirmSinglePc, Nothing), Form))
+            Function() New frmDeactivateLicence(SpecimenLicence(), ShotLicenceStore(),
+                frmDeactivateLicence.DeactivationMode.ConfirmSinglePc, Nothing))
         ' Every factory call builds a fresh specimen licence and a new temporary store, so the
         ' 100% and 125% captures share no licence state.
         AddDialog(shots, True, "Dialog — Deactivate licence (networked refusal)",
-            Function() CType(New frmDeactivateLicence(SpecimenLicence(), ShotLicenceStore(),
-                frmDeactivateLicence.DeactivationMode.RefuseNetworked, Nothing), Form))
+            Function() New frmDeactivateLicence(SpecimenLicence(), ShotLicenceStore(),
+                frmDeactivateLicence.DeactivationMode.RefuseNetworked, Nothing))
         ' Both activation entries go through ShotActivation and differ only in entry mode.
         AddDialog(shots, True, "Dialog — Activation (startup gate)",
             Function() CType(ShotActivation(frmActivation.EntryMode.StartupGate), Form))
@@ -279,20 +279,20 @@ Public NotInheritable Class ScreenshotHarness
         ' Replace-licence (guarded file-import): the refusal is its own surface (a
         ' confirm + file-reveal loop) and the confirm itself is a framed dialog.
         AddDialog(shots, True, "Dialog — Replace licence (confirm)",
-            Function() CType(New frmReplaceLicence(SpecimenLicence(), frmReplaceLicence.ReplaceMode.ConfirmSinglePc), Form))
+            Function() New frmReplaceLicence(SpecimenLicence(), frmReplaceLicence.ReplaceMode.ConfirmSinglePc))
         ' The networked-refusal mode is captured separately from the confirm mode because each
         ' renders a different surface.
         AddDialog(shots, True, "Dialog — Replace licence (networked refusal)",
-            Function() CType(New frmReplaceLicence(SpecimenLicence(), frmReplaceLicence.ReplaceMode.RefuseNetworked), Form))
+            Function() New frmReplaceLicence(SpecimenLicence(), frmReplaceLicence.ReplaceMode.RefuseNetworked))
 
         ' Documentation opens on the bundle shipped in the Docs folder beside the exe.
         AddDialog(shots, True, "Dialog — Documentation",
-            Function() CType(New frmDocumentation(Nothing, Nothing), Form))
+            Function() New frmDocumentation(Nothing, Nothing))
 
         ' The two DB-backed record pickers.
-        AddDialog(shots, True, "Dialog — Pick customer / vehicle", Function() CType(New frmPickCustomerVehicle(provider, Nothing, Nothing, False), Form))
+        AddDialog(shots, True, "Dialog — Pick customer / vehicle", Function() New frmPickCustomerVehicle(provider, Nothing, Nothing, False))
         ' Both pickers query the database themselves, but need no record id to open.
-        AddDialog(shots, True, "Dialog — Part picker", Function() CType(New frmPartPicker(provider), Form))
+        AddDialog(shots, True, "Dialog — Part picker", Function() New frmPartPicker(provider))
 
         ' The setup-wizard steps each have a theme runtime-test layout.
         Dim steps As String() = frmSetupWizard.TestStepHeaders()

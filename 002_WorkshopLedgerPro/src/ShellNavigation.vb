@@ -38,57 +38,57 @@ Public NotInheritable Class ShellNavigation
         Return New List(Of ShellNavGroup) From {
             New ShellNavGroup("Jobs", "JobCards.View", New ShellNavItem() {
                 New ShellNavItem("Jobs", {"JobCards.View"},
-                    Function(c) CType(New frmJobs(c.Provider, c.User, c.Guard, False), Form))
+                    Function(c) New frmJobs(c.Provider, c.User, c.Guard, False))
             }),
             New ShellNavGroup("Customers & Vehicles", "Customers.View", New ShellNavItem() {
                 New ShellNavItem("Customers & Vehicles", {"Customers.View", "Vehicles.View"},
-                    Function(c) CType(New frmCustomers(c.Provider, CType(c.User.UserId, Long?), c.User.FullName, c.Guard), Form))
+                    Function(c) New frmCustomers(c.Provider, c.User.UserId, c.User.FullName, c.Guard))
             }),
             New ShellNavGroup("Inventory", "Inventory.View", New ShellNavItem() {
                 New ShellNavItem("Inventory items", {"Inventory.View"},
-                    Function(c) CType(New frmInventory(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmInventory(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Receive stock", New String() {},
-                    Function(c) CType(New frmStockReceive(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmStockReceive(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Stock adjustment", New String() {},
-                    Function(c) CType(New frmStockAdjust(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmStockAdjust(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Low stock", New String() {},
-                    Function(c) CType(New frmLowStock(c.Provider, c.Guard), Form)),
+                    Function(c) New frmLowStock(c.Provider, c.Guard)),
                 New ShellNavItem("Suppliers", {"Suppliers.View"},
-                    Function(c) CType(New frmSuppliers(c.Provider, c.Guard), Form))
+                    Function(c) New frmSuppliers(c.Provider, c.Guard))
             }),
             New ShellNavGroup("Billing", "Invoices.View", New ShellNavItem() {
                 New ShellNavItem("Invoices", {"Invoices.View"},
-                    Function(c) CType(New frmInvoices(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmInvoices(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Estimates", {"Estimates.View"},
-                    Function(c) CType(New frmEstimates(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName, 0L), Form)),
+                    Function(c) New frmEstimates(c.Provider, c.Guard, c.User.UserId, c.User.FullName, 0L)),
                 New ShellNavItem("Debtors", {"Debtors.View"},
-                    Function(c) CType(New frmDebtors(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmDebtors(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Cash Book", {"CashBook.View"},
-                    Function(c) CType(New frmCashBook(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form))
+                    Function(c) New frmCashBook(c.Provider, c.Guard, c.User.UserId, c.User.FullName))
             }),
             New ShellNavGroup("Reports", "Reports.View", New ShellNavItem() {
                 New ShellNavItem("Dashboard", {"Dashboard.View"},
-                    Function(c) CType(New frmDashboard(c.Provider, c.Guard), Form)),
+                    Function(c) New frmDashboard(c.Provider, c.Guard)),
                 New ShellNavItem("Reports", {"Reports.View"},
-                    Function(c) CType(New frmReports(c.Provider, c.Guard), Form))
+                    Function(c) New frmReports(c.Provider, c.Guard))
             }),
             New ShellNavGroup("Administration", "Settings.Manage", New ShellNavItem() {
                 New ShellNavItem("Settings", {"Settings.Manage"},
-                    Function(c) CType(New frmSettings(c.Provider, c.Guard), Form)),
+                    Function(c) New frmSettings(c.Provider, c.Guard)),
                 New ShellNavItem("Users", {"Users.Manage"},
-                    Function(c) CType(New frmUsers(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmUsers(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Permissions", {"Users.Manage"},
-                    Function(c) CType(New frmPermissions(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmPermissions(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Technicians", {"Technicians.View"},
-                    Function(c) CType(New frmTechnicians(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmTechnicians(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Labor Price Book", {"PriceBook.Manage"},
-                    Function(c) CType(New frmServiceCatalogue(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmServiceCatalogue(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Job categories", {"JobCategories.Manage"},
-                    Function(c) CType(New frmJobCategories(c.Provider, c.Guard, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmJobCategories(c.Provider, c.Guard, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Backup && Restore", {"Backup.Run", "Restore.Run"},
-                    Function(c) CType(New frmBackupRestore(c.Provider, c.Guard, c.SqlitePath, CType(c.User.UserId, Long?), c.User.FullName), Form)),
+                    Function(c) New frmBackupRestore(c.Provider, c.Guard, c.SqlitePath, c.User.UserId, c.User.FullName)),
                 New ShellNavItem("Licence Info", {"Licence.Manage"},
-                    Function(c) CType(New frmLicenceInfo(c.Licence, c.Provider, Nothing, Nothing, c.SqlitePath, Nothing), Form))
+                    Function(c) New frmLicenceInfo(c.Licence, c.Provider, Nothing, Nothing, c.SqlitePath, Nothing))
             })
         }
     End Function

@@ -184,7 +184,7 @@ Partial Public Class frmCashBook
         Finally
             ' The Finally block disposes the dialog even if ShowDialog throws, which is the
             ' same lifetime a Using block gives.
-            CType(dlg, IDisposable).Dispose()
+            dlg.Dispose()
         End Try
     End Sub
 
