@@ -220,7 +220,7 @@ Public Class frmReports
         ' label and also report it through the returned SendResult.
         If _list.SelectedIndex < 0 OrElse _list.SelectedIndex >= _reports.Count Then
             _lblInfo.Text = "Select a report first."
-            Return SendResult.Failed("Select a report first.")
+            Return SendResult.Failed(_lblInfo.Text)
         End If
         Dim report = _reports(_list.SelectedIndex)
 
@@ -228,11 +228,11 @@ Public Class frmReports
         ' any PDF is rendered.
         If _guard IsNot Nothing AndAlso Not _guard.CanAccess(report.Key) Then
             _lblInfo.Text = "You do not have permission for this report (" & report.Key & ")."
-            Return SendResult.Failed("You do not have permission for this report (" & report.Key & ").")
+            Return SendResult.Failed(_lblInfo.Text)
         End If
         If _guard IsNot Nothing AndAlso Not _guard.CanAccess("Messaging.Send") Then
             _lblInfo.Text = "You do not have permission to send messages."
-            Return SendResult.Failed("You do not have permission to send messages.")
+            Return SendResult.Failed(_lblInfo.Text)
         End If
         ' The address is trimmed before validation, so stray spaces around a valid address still
         ' pass.
