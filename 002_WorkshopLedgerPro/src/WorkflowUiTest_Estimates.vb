@@ -705,7 +705,7 @@ Public NotInheritable Class WorkflowUiTest_Estimates
         ShowHidden(listForm)
         Try
             listForm.TestInit()
-            Return CInt(listForm.TestRowCount)
+            Return listForm.TestRowCount
         Finally
             listForm.Close() : listForm.Dispose()
         End Try
