@@ -80,6 +80,21 @@ Public NotInheritable Class BillingTest
               "hook 6: voiding the invoice restores the relieved WIP (back to 5000)")
         Check(costs.IsJobConsistent(invoiceJob), "A5.3: consistent after invoice void")
 
+        '=== 5b. Voiding an off-the-shelf sale puts its part back in stock ===
+        Dim items As New InventoryItemRepository(provider)
+        Dim shelfItemId As Long = items.Insert(New InventoryItem() With {
+            .ItemName = "Spark plug", .ItemCode = "BILL-SP1", .SellingPrice = 500D,
+            .QuantityOnHand = 10D, .IsActive = True})
+        ' No job card: the sale itself takes 2 of the 10 on hand.
+        Dim saleId As Long = invoices.CreateFromJob(
+            New Invoice() With {.CustomerId = invoice.CustomerId},
+            New List(Of InvoiceLine) From {New InvoiceLine() With {
+                .LineType = "Part", .Description = "Spark plug", .Quantity = 2D, .UnitPrice = 500D,
+                .InventoryItemId = shelfItemId}}, actorId, "Manager")
+        invoices.VoidInvoice(saleId, "sale cancelled", actorId, "Manager")
+        Check(items.GetById(shelfItemId).QuantityOnHand = 10D,
+              "voiding an off-the-shelf sale restocks the part it sold (8 -> 10)")
+
         '=== 6. A payment moves Unpaid -> PartPaid -> Paid, derived from payments ===
         Dim payInvoice As Invoice = NewInvoice(provider, invoiceJob)
         ' This reuses invoiceJob, whose first invoice was voided, so the payment checks run

@@ -172,23 +172,25 @@ Public Class EstimateRepository
     End Function
 
     ''' <summary>
-    ''' Only Subtotal and TotalAmount are rewritten; DiscountAmount and VatAmount stay as stored.
-    ''' The total passed in must therefore already account for them, typically computed from
+    ''' Subtotal, VatAmount and TotalAmount are rewritten; DiscountAmount stays as stored.
+    ''' The total passed in must therefore already account for it, typically computed from
     ''' SumLines in the same transaction.
     ''' </summary>
     Public Sub UpdateTotals(conn As IDbConnection, tx As IDbTransaction,
                             ByVal estimateId As Long,
                             ByVal subtotal As Decimal,
+                            ByVal vat As Decimal,
                             ByVal total As Decimal)
         Using cmd As IDbCommand = _db.CreateCommand(conn,
                 "UPDATE tblEstimates " &
-                "SET Subtotal = @a, TotalAmount = @b, UpdatedAt = @c " &
+                "SET Subtotal = @a, VatAmount = @e, TotalAmount = @b, UpdatedAt = @c " &
                 "WHERE EstimateId = @d")
             cmd.Transaction = tx
             _db.AddParam(cmd, "@a", subtotal)
             _db.AddParam(cmd, "@b", total)
             _db.AddParam(cmd, "@c", DateTime.UtcNow.ToString("o"))
             _db.AddParam(cmd, "@d", estimateId)
+            _db.AddParam(cmd, "@e", vat)
             cmd.ExecuteNonQuery()
         End Using
     End Sub

@@ -128,8 +128,8 @@ Public Class EstimateService
         Return newId
     End Function
 
-    ''' <summary>Add one more line to a Draft estimate and refresh its subtotal and
-    ''' total (the estimate's existing VAT amount is carried over).</summary>
+    ''' <summary>Add one more line to a Draft estimate and refresh its subtotal, VAT and
+    ''' total (VAT on the discounted subtotal, as in BuildFromJob).</summary>
     Public Sub AddLine(estimateId As Long, line As EstimateLine,
                        actorUserId As Long?, actorName As String)
         ' The Draft check runs first, so a locked estimate throws before the job's charge seal
@@ -150,12 +150,13 @@ Public Class EstimateService
             Sub(conn, tx)
                 _estimates.InsertLine(conn, tx, line)
                 ' The subtotal is re-summed from every stored line, including the one just
-                ' inserted, within the same transaction. Example: a subtotal of 90,000, a
-                ' discount of 10,000 and a stored VAT of 6,000, plus a 20,000 line, give a
-                ' subtotal of 110,000 and a total of 106,000.
+                ' inserted, within the same transaction. Example: a subtotal of 90,000 and a
+                ' discount of 10,000 at a VatRate of 7.5, plus a 20,000 line, give a subtotal
+                ' of 110,000, VAT of 7,500.00 and a total of 107,500.00.
                 Dim [sub] = _estimates.SumLines(conn, tx, estimateId)
-                _estimates.UpdateTotals(conn, tx, estimateId, [sub],
-                                        [sub] - est.DiscountAmount + est.VatAmount)
+                Dim vat = ComputeVat([sub] - est.DiscountAmount)
+                _estimates.UpdateTotals(conn, tx, estimateId, [sub], vat,
+                                        [sub] - est.DiscountAmount + vat)
             End Sub)
     End Sub
 

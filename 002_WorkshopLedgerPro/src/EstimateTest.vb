@@ -184,6 +184,11 @@ Public NotInheritable Class EstimateTest
         Check(estimates.GetById(vatEstimateId).VatAmount = 750D AndAlso
               estimates.GetById(vatEstimateId).TotalAmount = 10750D,
               "optional VAT: profile VAT 7.5% is applied (10000 -> VAT 750, total 10750)")
+        ' A line added to the Draft re-works the VAT on the new subtotal of 12000: VAT 900, total 12900.
+        estimates.AddLine(vatEstimateId, FreshLine(2000D)(0), actorId, "Owner")
+        Check(estimates.GetById(vatEstimateId).VatAmount = 900D AndAlso
+              estimates.GetById(vatEstimateId).TotalAmount = 12900D,
+              "optional VAT: a line added to a Draft re-computes the VAT (12000 -> VAT 900, total 12900)")
     End Sub
 
     ''' <summary>

@@ -61,18 +61,19 @@ Public Class ExpenseRepository
     ''' change, so the per-job sum and list stop counting it. An unknown expenseId updates nothing
     ''' and raises no error.
     ''' </summary>
-    Public Sub VoidExpense(conn As IDbConnection, tx As IDbTransaction,
-                           expenseId As Long, reason As String)
+    ''' <returns>False when no live row matched (unknown or already voided).</returns>
+    Public Function VoidExpense(conn As IDbConnection, tx As IDbTransaction,
+                                expenseId As Long, reason As String) As Boolean
         Using cmd = _db.CreateCommand(conn,
             "UPDATE tblExpenses SET IsVoided = 1, VoidReason = @a, UpdatedAt = @b " &
-            "WHERE ExpenseId = @c")
+            "WHERE ExpenseId = @c AND IsVoided = 0")
             cmd.Transaction = tx
             _db.AddParam(cmd, "@a", reason)
             _db.AddParam(cmd, "@b", DateTime.UtcNow.ToString("o"))
             _db.AddParam(cmd, "@c", expenseId)
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteNonQuery() > 0
         End Using
-    End Sub
+    End Function
 
     ''' <summary>Sums non-void expenses for a given job. Outside a transaction.</summary>
     Public Function SumUnvoidedByJob(jobCardId As Long) As Decimal

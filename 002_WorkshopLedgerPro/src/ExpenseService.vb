@@ -108,7 +108,10 @@ Public Class ExpenseService
         End If
         _db.RunInTransaction(
             Sub(conn, tx)
-                _expenses.VoidExpense(conn, tx, expenseId, reason)
+                ' Only a row still live is voided, so when two voids both passed the check
+                ' above, the later one changes nothing and throws before a second reversal.
+                If Not _expenses.VoidExpense(conn, tx, expenseId, reason) Then _
+                    Throw New InvalidOperationException("This expense is already voided.")
                 ' Reverse the job-posting the expense originally produced,
                 ' so the job's figures come back down (free-form A4).
                 If existing.JobCardId.HasValue Then

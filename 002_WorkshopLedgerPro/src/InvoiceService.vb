@@ -207,8 +207,9 @@ Public Class InvoiceService
     ''' <summary>
     ''' VOID an invoice - the only way a record is un-done (nothing is ever
     ''' deleted). Marks it void and REVERSES the cost-ledger relief it posted, so the
-    ''' job returns to its operative cost / un-recovered position. The invoice must
-    ''' carry no payments - void a payment first.
+    ''' job returns to its operative cost / un-recovered position; an off-the-shelf
+    ''' sale puts back the stock it relieved. The invoice must carry no payments -
+    ''' void a payment first.
     ''' </summary>
     Public Sub VoidInvoice(invoiceId As Long, reason As String,
                            actorUserId As Long?, actorName As String)
@@ -243,6 +244,14 @@ Public Class InvoiceService
                     ' it has nothing to reverse.
                     _cost.PostInvoiceReliefReversal(
                         conn, tx, inv.JobCardId.Value, invoiceId, actorUserId, actorName)
+                Else
+                    ' An off-the-shelf sale took its stocked lines out of stock in CreateFromJob;
+                    ' the same lines go back, skipping the same service and customer-supplied ones.
+                    For Each ln In _invoices.GetLines(invoiceId)
+                        If ln.InventoryItemId.GetValueOrDefault() > 0 AndAlso Not ln.IsCustomerSupplied Then
+                            _items.Restock(conn, tx, ln.InventoryItemId.Value, ln.Quantity)
+                        End If
+                    Next
                 End If
             End Sub)
 

@@ -33,8 +33,9 @@ Public NotInheritable Class UiInteractable
             Return reasons
         End If
         ' Enabled/Visible inherit down the parent chain — a disabled or hidden ancestor (a hidden
-        ' detail pane, a disabled group box) greys the button itself. Form-level Visible is
-        ' irrelevant in a test (the form is never shown), so a Form ancestor is exempt from it.
+        ' detail pane, a disabled group box) greys the button itself. A control on a form never
+        ' shown reads Visible = False, so a test shows its form (hidden) before driving it; the
+        ' Form's own Visible is not checked.
         Dim node As Control = c
         ' Walks from the control itself up through every ancestor, adding one reason per blocked
         ' node. Because Enabled already reflects a disabled parent, a button inside a disabled
